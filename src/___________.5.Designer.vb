@@ -1,0 +1,4 @@
+Partial Class ПоискКоманд
+    Inherits Form
+
+End Class

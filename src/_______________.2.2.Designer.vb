@@ -1,0 +1,4 @@
+Partial Class ОткрытьПоСсылке
+    Inherits Form
+
+End Class
