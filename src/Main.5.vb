@@ -159,7 +159,7 @@ Partial Public Class Main
                 ' In settings mode the settings are saved, but the method returns Отмена so the
                 ' caller does not print.
                 If режимНастройки Then Return РежимПечати.Отмена
-                Return If(res = DialogResult.Yes, РежимПечати.ПредпросмотрПечатью, РежимПечати.Печатать)
+                Return If(res = DialogResult.Yes, РежимПечати.Просмотр, РежимПечати.Печатать)
             End If
             Return РежимПечати.Отмена
         End Using
@@ -425,8 +425,6 @@ Partial Public Class Main
     End Sub
 
     ' Меню «Избранное» и пункт копирования ссылки.
-
-    Private Const WM_SETTEXT As Integer = 12
 
     ' Строит меню «Избранное»: избранное (команды, закреплённые пользователем)
     ' и недавние (последние выполненные команды списка запросов).

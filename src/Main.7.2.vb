@@ -2,31 +2,6 @@ Partial Public Class Main
     Inherits System.Windows.Forms.Form
 
     ''' <summary>
-    ''' Режим расположения окон
-    ''' </summary>
-    Friend Enum РежимОкон As Byte
-        ''' <summary>
-        ''' Всё на весь экран
-        ''' </summary>
-        ВоВесьЭкран = 0
-
-        ''' <summary>
-        ''' Каскадом
-        ''' </summary>
-        Каскад = 1
-
-        ''' <summary>
-        ''' Плиткой вертикальная
-        ''' </summary>
-        ПлиткаВертикальная = 2
-
-        ''' <summary>
-        ''' Плиткой горизонтальная
-        ''' </summary>
-        ПлиткаГоризонтальная = 3
-    End Enum
-
-    ''' <summary>
     ''' Запись одного макроса
     ''' </summary>
     Private Structure ЗаписьМакроса

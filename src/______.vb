@@ -195,4 +195,8 @@ Friend Module ЗначкиОкон
     Friend Function ЗначокМногострочной() As Icon
         Return Значок("М", Color.FromArgb(121, 85, 72))
     End Function
+
+    Friend Function ЗначокЧатаИИ() As Icon
+        Return Значок("И", Color.FromArgb(156, 39, 176))
+    End Function
 End Module

@@ -103,7 +103,7 @@ Public Class ПомощьОкно
         AddHandler _браузер.DocumentCompleted, AddressOf Браузер_ДокументГотов
     End Sub
 
-    Public Shared Sub Показать(родитель As Form, Optional якорь As String = "")
+    Public Shared Sub Показать(родитель As Form, Optional якорь As String = "", Optional новаяВерсия As Boolean = False)
         Dim путь As String = НайтиФайлПомощи()
         If путь = "" Then
             MessageBox.Show(

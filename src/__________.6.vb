@@ -717,6 +717,28 @@ Public Module Оформление
         Next
     End Sub
 
+    ' кнопки панели инструментов, которые рендерер обводит рамкой, как кнопки макросов
+    Private ReadOnly ОбведённыеПункты As New HashSet(Of ToolStripItem)
+
+    ''' <summary>
+    ''' Обводит кнопку панели инструментов рамкой акцентного цвета и заливает её, как кнопку макроса.
+    ''' </summary>
+    Public Sub ОбвестиРамкой(пункт As ToolStripItem)
+        ОбведённыеПункты.Add(пункт)
+        пункт.Invalidate()
+    End Sub
+
+    Public Function Обведена(пункт As ToolStripItem) As Boolean
+        Return ОбведённыеПункты.Contains(пункт)
+    End Function
+
+    ''' <summary>
+    ''' Заливка обведённой кнопки и кнопки макроса: цвет выделения под курсором, иначе цвет кнопок.
+    ''' </summary>
+    Public Function ЦветКнопкиПанели(подсвечена As Boolean) As Color
+        Return If(подсвечена, ЦветВыделения, ЦветКнопки)
+    End Function
+
     Public Sub ЗадатьРендерерМеню()
         ' The renderer is process-wide and applies to every ToolStrip. The system theme uses the
         ' standard professional colour table; all other themes use ПалитраМенюТемы.

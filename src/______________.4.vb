@@ -1,4 +1,5 @@
 Public Class ФормыНаКлиенте
+    Inherits System.Windows.Forms.Form
 
     Private ReadOnly _список As New ListBox
 

@@ -32,7 +32,7 @@ Friend NotInheritable Class ОкноБлокировки
         Dim кнопки = New FlowLayoutPanel() With {.AutoSize = True, .WrapContents = False, .Margin = New Padding(0, 12, 0, 0)}
         Dim разблокировать = New Button() With {.Text = "Разблокировать (Enter)", .AutoSize = True}
         Dim выйти = New Button() With {.Text = "Выйти из программы", .AutoSize = True}
-        AddHandler разблокировать.Click, Sub() Разблокировать()
+        AddHandler разблокировать.Click, Sub() Me.Разблокировать()
         'Закрываем блокировку и главное окно.
         AddHandler выйти.Click, Sub()
                                     ' Set before Close so that OnFormClosing lets this user

@@ -4,6 +4,10 @@
 ''' </summary>
 Public Module АргументыФильтры
 
+    ''' <summary>Сколько аргументов и сколько фильтров хранится для формы.</summary>
+    Public Const КолАргументов As Integer = 8
+    Public Const КолФильтров As Integer = 8
+
     ''' <summary>Одна запись аргумента или фильтра.</summary>
     Public Structure ЗаписьАргФ
         Public Shift As Integer
@@ -11,6 +15,7 @@ Public Module АргументыФильтры
         Public Строка1 As String
         Public Строка2 As String
         Public ПоУмолчанию As Boolean
+        Public Тип As Integer
     End Structure
 
     ''' <summary>Извлекает первое слово строки (до первого пробела).</summary>
