@@ -224,6 +224,18 @@ Partial Public Class Main
         Me.BeginInvoke(Sub() ВыполнитьЛенивоеОбновление(окно))
     End Sub
 
+    'Отложенная часть ленивого обновления: обновляет окно и снимает _ленивоеОбновлениеИдёт.
+    Private Sub ВыполнитьЛенивоеОбновление(ByVal окно As Form)
+        Try
+            Dim новаяФорма = ОбновитьФормуАвто(окно)
+            ' As in ВыполнитьАвтообновление, the returned form is activated unless disposed.
+            If новаяФорма IsNot Nothing AndAlso Not новаяФорма.IsDisposed Then новаяФорма.Activate()
+        Finally
+            ' Nothing else clears the flag, so it is cleared even when the refresh throws.
+            _ленивоеОбновлениеИдёт = False
+        End Try
+    End Sub
+
     'Устарело ли окно — по его флагу ДанныеУстарели.
     Private Shared Function ОкноУстарело(ByVal окно As Form) As Boolean
         ' This is an exact type match, so forms derived from ОтчФорма are not checked, while

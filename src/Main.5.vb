@@ -165,6 +165,11 @@ Partial Public Class Main
         End Using
     End Function
 
+    ' Шрифт печати: имя и кегль в пунктах, обычное начертание (как у шрифта печати в Печатать).
+    Private Shared Function СоздатьШрифт(имя As String, кегль As Integer) As Font
+        Return New Font(имя, кегль, FontStyle.Regular, GraphicsUnit.Point)
+    End Function
+
     Private Sub РедакторСкриптовToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles РедакторСкриптовToolStripMenuItem.Click
         ОткрытьРедакторСкриптов()
     End Sub

@@ -240,6 +240,35 @@ Partial Public Class Main
         Next
     End Sub
 
+    ''' <summary>
+    ''' Проверка перед OK в «Аргументах и фильтрах»: одна клавиша Shift+F назначена двум записям
+    ''' формы (аргументы и фильтры формы — вместе). О первом повторе сообщает и возвращает текст
+    ''' сообщения; без повторов — Nothing.
+    ''' </summary>
+    Private Function НайтиКонфликтыShiftФ(записи As Dictionary(Of String, (АргументыФильтры.ЗаписьАргФ(), АргументыФильтры.ЗаписьАргФ())), формы As String()) As String
+        For Each имя In формы
+            ' As in the check after the dialog, the name is only trimmed and each form has its own
+            ' keys, so two forms may use the same Shift+F.
+            Dim имяФ As String = If(имя, "").Trim()
+            If имяФ = "" OrElse Not записи.ContainsKey(имяФ) Then Continue For
+            Dim занятые As New Dictionary(Of Integer, String)()
+            For Each вид In {(записи(имяФ).Item1, "аргумент"), (записи(имяФ).Item2, "фильтр")}
+                For Each з In вид.Item1
+                    If з.Shift <= 0 Then Continue For
+                    Dim запись As String = вид.Item2 & " «" & з.Название & "»"
+                    If занятые.ContainsKey(з.Shift) Then
+                        Dim сообщ As String = "Форма """ & имяФ & """: Shift+F" & CStr(з.Shift) & " назначен дважды: " &
+                                              занятые(з.Shift) & " и " & запись & "."
+                        MessageBox.Show(сообщ, "Аргументы и фильтры", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                        Return сообщ
+                    End If
+                    занятые(з.Shift) = запись
+                Next
+            Next
+        Next
+        Return Nothing
+    End Function
+
     <DebuggerNonUserCode()>
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)
         ' Finally makes sure the base form is disposed even if disposing components throws.
