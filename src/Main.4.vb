@@ -587,6 +587,8 @@ Partial Public Class Main
 
     ''' <summary>Предпросмотр в своём окне; печать — если в окне выбрана печать.</summary>
     Private Sub ПоказатьПредпросмотр(ByVal документ As PrintDocument)
+        ' Mono's preview leaves its own controller on the document, so printing puts this one back.
+        Dim Контроллер = документ.PrintController
         Using Окно As New ОкноПредпросмотраПечати
             Окно.Document = документ
             Окно.Text = "Предпросмотр печати — F5 или Enter — печать     Esc — закрыть"
@@ -595,6 +597,7 @@ Partial Public Class Main
             ' Printing after the preview runs the document again, and BeginPrint takes a fresh
             ' copy of the lines.
             If Окно.НадоПечатать Then
+                документ.PrintController = Контроллер
                 документ.Print()
                 СообщитьОбОтправке(документ)
             End If

@@ -240,7 +240,12 @@ Partial Public Class РедакторСкриптов
         Dim pDisp As IntPtr = IntPtr.Zero
         ' The document object comes from the RichEdit's OLE interface and Undo is called
         ' late-bound. The reference obtained here is released in the outer Finally.
-        SendMessageУказатель(_редактор.Handle, EM_GETOLEINTERFACE, IntPtr.Zero, pDisp)
+        Try
+            SendMessageУказатель(_редактор.Handle, EM_GETOLEINTERFACE, IntPtr.Zero, pDisp)
+        Catch
+            ' user32 недоступен (Mono) — журнал отката остаётся как есть
+            Return
+        End Try
         If pDisp = IntPtr.Zero Then Return
 
         Try
@@ -265,8 +270,12 @@ Partial Public Class РедакторСкриптов
         ' stops redrawing. Nested batches only bump the depth.
         If _глубинаПакета = 0 Then
             _активнаДоПакета = _подсветкаАктивна
-            SendMessageТочка(_редактор.Handle, EM_GETSCROLLPOS, IntPtr.Zero, _прокруткаПакета)
-            SendMessage(_редактор.Handle, WM_SETREDRAW, IntPtr.Zero, IntPtr.Zero)
+            Try
+                SendMessageТочка(_редактор.Handle, EM_GETSCROLLPOS, IntPtr.Zero, _прокруткаПакета)
+                SendMessage(_редактор.Handle, WM_SETREDRAW, IntPtr.Zero, IntPtr.Zero)
+            Catch
+                ' user32 недоступен (Mono) — пакет идёт без остановки перерисовки
+            End Try
         End If
         _глубинаПакета += 1
         ' While a batch runs, the cursor handler and the deferred-colouring trigger do nothing.
@@ -281,14 +290,22 @@ Partial Public Class РедакторСкриптов
         If _глубинаПакета <= 0 Then
             ' The scroll position saved at the start of the batch is put back first. Selection
             ' jumps made inside the batch then leave the view where it was.
-            SendMessageТочка(_редактор.Handle, EM_SETSCROLLPOS, IntPtr.Zero, _прокруткаПакета)
-            SendMessage(_редактор.Handle, WM_SETREDRAW, New IntPtr(1), IntPtr.Zero)
+            Try
+                SendMessageТочка(_редактор.Handle, EM_SETSCROLLPOS, IntPtr.Zero, _прокруткаПакета)
+                SendMessage(_редактор.Handle, WM_SETREDRAW, New IntPtr(1), IntPtr.Zero)
+            Catch
+                ' user32 недоступен (Mono) — перерисовка не останавливалась
+            End Try
             If показатьКурсор Then
                 ДокрутитьДоКурсора()
             End If
             ' Turning redraw back on does not repaint by itself, so the whole client area is
             ' invalidated here.
-            InvalidateRect(_редактор.Handle, IntPtr.Zero, False)
+            Try
+                InvalidateRect(_редактор.Handle, IntPtr.Zero, False)
+            Catch
+                _редактор.Invalidate()
+            End Try
             _подсветкаАктивна = _активнаДоПакета
             ОбновитьПозицию()
             ОбновитьНомера(False)
@@ -317,7 +334,11 @@ Partial Public Class РедакторСкриптов
             колонок = CInt(Math.Ceiling((поз.X + ширина - клиент.Width) / ширина)) + 4
         End If
         If строк <> 0 OrElse колонок <> 0 Then
-            SendMessage(_редактор.Handle, EM_LINESCROLL, New IntPtr(колонок), New IntPtr(строк))
+            Try
+                SendMessage(_редактор.Handle, EM_LINESCROLL, New IntPtr(колонок), New IntPtr(строк))
+            Catch
+                _редактор.ScrollToCaret()
+            End Try
         End If
     End Sub
 
@@ -488,7 +509,7 @@ Partial Public Class РедакторСкриптов
     Private Sub ОбновитьНомера(Optional всегда As Boolean = True)
         If _показыватьНомера AndAlso _редактор.IsHandleCreated Then
             Dim строк As Integer = КолвоСтрок()
-            Dim первая As Integer = SendMessage(_редактор.Handle, EM_GETFIRSTVISIBLELINE, IntPtr.Zero, IntPtr.Zero).ToInt32()
+            Dim первая As Integer = ПерваяВидимаяСтрока()
             ' Without всегда, the panel is resized and repainted only when the line count or the
             ' first visible line changed since the last call.
             If всегда OrElse строк <> _числоСтрокНомеров OrElse первая <> _перваяВидимаяНомеров Then
@@ -504,6 +525,15 @@ Partial Public Class РедакторСкриптов
             End If
         End If
     End Sub
+
+    ''' <summary>Первая видимая строка; без user32 (Mono) — строка знака в левом верхнем углу.</summary>
+    Private Function ПерваяВидимаяСтрока() As Integer
+        Try
+            Return SendMessage(_редактор.Handle, EM_GETFIRSTVISIBLELINE, IntPtr.Zero, IntPtr.Zero).ToInt32()
+        Catch
+            Return _редактор.GetLineFromCharIndex(_редактор.GetCharIndexFromPosition(New Point(1, 1)))
+        End Try
+    End Function
 
     Private Function КолвоСтрок() As Integer
         ' The line index of the end of the text plus one. An empty text counts as one line.
@@ -1983,7 +2013,7 @@ Partial Public Class РедакторСкриптов
         End If
         ' The visible range runs from the first visible line to the line under the bottom edge of
         ' the client area.
-        Dim первая As Integer = SendMessage(_редактор.Handle, EM_GETFIRSTVISIBLELINE, IntPtr.Zero, IntPtr.Zero).ToInt32()
+        Dim первая As Integer = ПерваяВидимаяСтрока()
         Dim последняя As Integer = _редактор.GetLineFromCharIndex(_редактор.GetCharIndexFromPosition(New Point(1, _редактор.ClientSize.Height - 1)))
         НачатьПакет()
         Try
@@ -2051,11 +2081,15 @@ Partial Public Class РедакторСкриптов
         Dim высота As Integer = Math.Max(1, _редактор.Font.Height)
         If точка.Y < 0 OrElse точка.Y + высота > _редактор.ClientSize.Height Then
             Dim строка As Integer = _редактор.GetLineFromCharIndex(поз)
-            Dim первая As Integer = SendMessage(_редактор.Handle, EM_GETFIRSTVISIBLELINE, IntPtr.Zero, IntPtr.Zero).ToInt32()
+            Dim первая As Integer = ПерваяВидимаяСтрока()
             Dim сдвиг As Integer = Math.Max(0, строка - СтрокНадНайденным) - первая
             ' EM_LINESCROLL takes columns in wParam and lines in lParam; only lines are scrolled
             ' here.
-            SendMessage(_редактор.Handle, EM_LINESCROLL, IntPtr.Zero, New IntPtr(сдвиг))
+            Try
+                SendMessage(_редактор.Handle, EM_LINESCROLL, IntPtr.Zero, New IntPtr(сдвиг))
+            Catch
+                ' user32 недоступен (Mono) — к курсору докручивает ДокрутитьДоКурсора
+            End Try
         End If
         ДокрутитьДоКурсора()
         ОбновитьНомера(False)

@@ -969,11 +969,11 @@ Public NotInheritable Class ОбновлениеПрограммы
         Public Shared Function ИзXml(э As XElement) As Часть
             If э Is Nothing Then Return Nothing
             Dim ч As Часть = New Часть() With {
-                .Имя = Атрибут(э, ИмяПрограммы).ToLowerInvariant(),
-                .Версия = Атрибут(э, ""),
-                .Дата = Атрибут(э, ""),
-                .Файл = Атрибут(э, ""),
-                .Sha256 = Атрибут(э, "")
+                .Имя = Атрибут(э, "имя").ToLowerInvariant(),
+                .Версия = Атрибут(э, "версия"),
+                .Дата = Атрибут(э, "дата"),
+                .Файл = Атрибут(э, "файл"),
+                .Sha256 = Атрибут(э, "sha256")
             }
             If ч.Имя = "" OrElse ч.Файл = "" OrElse ч.Версия = "" Then Return Nothing
             Return ч
