@@ -16,6 +16,12 @@ mono "$root/stubs/Сервер/bin/Debug/net48/Сервер.exe" "$work/обме
 server=$!
 trap 'kill $server 2>/dev/null || true' EXIT
 printf '%s\r\n' "$work/обмен" | iconv -f UTF-8 -t CP866 > "$work/CL.DIR"
+# Program updates are looked for on this machine only (serve a folder with manifest.xml there to offer one).
+[ -f "$work/PRIBEREX.настройки.xml" ] || cat > "$work/PRIBEREX.настройки.xml" <<'XML'
+<Настройки>
+  <Настройка ключ="АдресОбновлений">http://127.0.0.1:8765/</Настройка>
+</Настройки>
+XML
 echo "Рабочий каталог: $work; пользователи ADMIN (пароль 1) и BUH (пароль 2)"
 
 cd "$work"

@@ -36,6 +36,9 @@ Public Class Сеанс
         Directory.CreateDirectory(Обмен)
         _сервер = ЗапуститьСервер(Обмен, Данные)
         File.WriteAllText("CL.DIR", Обмен & vbCrLf, Encoding.GetEncoding(866))
+        ' Обновления ищутся только на этой машине.
+        ФайлНастроек.Записать("АдресОбновлений", "http://127.0.0.1:1/")
+        ФайлНастроек.Сохранить()
 
         Dim поток As New Thread(AddressOf ЦиклОкон) With {.IsBackground = True}
         поток.SetApartmentState(ApartmentState.STA)
@@ -49,8 +52,10 @@ Public Class Сеанс
         Dim сервер As String = Path.Combine(КореньПроекта(), "stubs", "Сервер")
         Directory.CreateDirectory(обмен)
         Directory.CreateDirectory(данные)
-        For Each файл In Directory.GetFiles(Path.Combine(сервер, "данные"))
-            File.Copy(файл, Path.Combine(данные, Path.GetFileName(файл)), True)
+        For Each файл In Directory.GetFiles(Path.Combine(сервер, "данные"), "*", SearchOption.AllDirectories)
+            Dim копия = Path.Combine(данные, файл.Substring(Path.Combine(сервер, "данные").Length + 1))
+            Directory.CreateDirectory(Path.GetDirectoryName(копия))
+            File.Copy(файл, копия, True)
         Next
         Dim exe As String = Path.Combine(сервер, "bin", "Debug", "net48", "Сервер.exe")
         Dim процесс = Process.Start(New ProcessStartInfo("mono", $"""{exe}"" ""{обмен}"" ""{данные}""") With {
@@ -89,12 +94,12 @@ Public Class Сеанс
         End Get
     End Property
 
-    ''' <summary>Возвращает данные сеанса, которые мог сменить другой тест, и закрывает оставленные им окна.</summary>
+    ''' <summary>Возвращает данные сеанса, которые мог сменить другой тест, и закрывает оставленные им окна и диалоги.</summary>
     Public Sub Вернуть()
         ГлобДанные.КатОбмена = _катОбмена : ГлобДанные.Логин = _логин : ГлобДанные.Пароль = _пароль
         На(Sub()
-               For Each дочернее In _главное.MdiChildren
-                   дочернее.Close()
+               For Each оставленное In Application.OpenForms.Cast(Of Form)().Where(Function(ф) ф IsNot _главное).Reverse().ToArray()
+                   оставленное.Close()
                Next
            End Sub)
     End Sub
@@ -120,9 +125,9 @@ Public Class Сеанс
 
     ''' <summary>
     ''' Запускает действие, которое заканчивается окном сообщения, не дожидаясь его; возвращает текст сообщения
-    ''' и закрывает его, как пользователь кнопкой.
+    ''' и закрывает его, как пользователь кнопкой (ответ: OK, Да, Нет…).
     ''' </summary>
-    Public Function Сообщение(действие As Action, Optional секунд As Integer = 20) As String
+    Public Function Сообщение(действие As Action, Optional секунд As Integer = 20, Optional ответ As DialogResult = DialogResult.OK) As String
         _главное.BeginInvoke(действие)
         Dim окно As Form = Nothing
         Ждать(Function() На(Function()
@@ -131,7 +136,7 @@ Public Class Сеанс
                               End Function), секунд)
         Return На(Function()
                       Dim текст = CStr(окно.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(окно))
-                      окно.DialogResult = DialogResult.OK
+                      окно.DialogResult = ответ
                       окно.Close()
                       Return текст
                   End Function)
