@@ -117,7 +117,7 @@ Partial Public Class Main
         ' The watcher gets a path only when the exchange directory exists. The UPTI handlers below
         ' are attached either way.
         If Not String.IsNullOrEmpty(kat) AndAlso Directory.Exists(kat) Then
-            UptiWatcher.Path = kat
+            UptiWatcher.Path = kat.TrimEnd("\"c)
             UptiWatcher.NotifyFilter = NotifyFilters.FileName Or NotifyFilters.LastWrite
         End If
         AddHandler Upti.ИзменилсяUPTI1, AddressOf Upti1_Изм

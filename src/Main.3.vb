@@ -478,7 +478,7 @@ Partial Public Class Main
             ' The FileSystemWatcher.Path setter throws for an empty or nonexistent directory. The
             ' exception is swallowed, so the watcher keeps its previous path.
             Try
-                UptiWatcher.Path = катОбмена
+                UptiWatcher.Path = катОбмена.TrimEnd("\"c)
             Catch
             End Try
         End If

@@ -419,7 +419,7 @@ Partial Class Main
         'UptiWatcher
         '
         Me.UptiWatcher.EnableRaisingEvents = True
-        Me.UptiWatcher.Filter = "upti"
+        Me.UptiWatcher.Filter = "UPTI"
         Me.UptiWatcher.SynchronizingObject = Me
         '
         'UptiTimer

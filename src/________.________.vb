@@ -4,7 +4,7 @@ Partial Public Class ОтчФорма
     ''' </summary>
     Private Sub ОтчФормаListBoxEnter_KeyDown(sender As Object, e As KeyEventArgs) Handles ОтчФормаListBox.KeyDown
         If Not e.Handled Then
-            If e.KeyCode.ToString = "Return" Then
+            If e.KeyCode = Keys.Return Then
                 Dim выделеннаяСтрока As Object = ОтчФормаListBox.SelectedItem
 
                 ПрямоВыполнитьЗапросИзОтчетнойФормы(CStr(выделеннаяСтрока))
