@@ -130,6 +130,8 @@ Public Class ПолеОперации
                     End If
                 Case Виды.Субсчёт
                     ш = Найти(узел, Function(у) у.ВыборСчета)
+                    ' Соседние выборы счёта (соседи ввода суммы) идут друг за другом, а не вглубь.
+                    If ш Is Nothing AndAlso узел.ВыборСчета AndAlso узел.Родитель IsNot Nothing Then ш = узел.Родитель.Дети.SkipWhile(Function(у) у IsNot узел).Skip(1).FirstOrDefault(Function(у) у.ВыборСчета)
                     If ш IsNot Nothing Then п.ЗапросВыбора = "R " & ш.Имя.Trim
             End Select
             ' A field that matches nothing does not move the search point; later fields are

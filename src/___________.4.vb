@@ -1440,11 +1440,11 @@ Public Class ДеревоВидов
                     MessageBox.Show(МодульФункций.ТекстОшибкиСервера(код), "Сервер отклонил операцию",
                            MessageBoxButtons.OK, MessageBoxIcon.Warning)
                 End If
+                НоваяОперация()
                 ToolStripStatusLabel1.Text = код & If(показатьПеребивку,
                     " — исправьте поля в окне «Исправить отклонённую операцию»",
                     " — набор сброшен, начните ввод заново")
                 ПутьTextBox.Text = "ОТКЛОНЕНО сервером:" & vbCrLf & видимаяДиректива & vbCrLf & "Ответ: " & код
-                НоваяОперация()
                 ПолеДата.Value = дата
                 ' The correction window is either shown as an MDI child or disposed; it is never
                 ' left hanging.
