@@ -99,4 +99,27 @@ Public Class РедакторОбновлениеПечатьТесты
         Сеанс.Ждать(Function() ЗаданийПечати() > заданий OrElse ЕстьСообщение(), 30)
         Assert.False(ЕстьСообщение())
     End Sub
+
+    <Fact>
+    Public Sub ПечатьСПараметрамиСохраняетИхАПросмотрПоказываетСтраницы()
+        If PrinterSettings.InstalledPrinters.Count = 0 Then Return
+        Dim ответ As New List(Of String) From {"R ТЕСТ;", " Счёт│Сумма", "│10│ 100.00│"}
+        _сеанс.На(Sub() Call New ОтчФорма With {.ЗапросДляОтчФормы = "R ТЕСТ", .ГотовыйОтвет = ответ, .MdiParent = _сеанс.Главное}.Show())
+        Dim форма = _сеанс.Окно(Of ОтчФорма)(Function(ф) ф.СтрокиДляЭкспорта().Count = 2)
+        ' «Документы» → «Печать с параметрами…»: два комплекта, кнопка «Просмотр».
+        _сеанс.Главное.BeginInvoke(Sub()
+                                      форма.Activate()
+                                      _сеанс.Главное.ДокументыToolStripMenuItem.DropDownItems.Cast(Of ToolStripItem)().
+                                          First(Function(п) п.Text = "Печать с параметрами…").PerformClick()
+                                  End Sub)
+        Dim диалог = _сеанс.Окно(Of Form)(Function(ф) ф.Text = "Печать с параметрами")
+        _сеанс.На(Sub()
+                      диалог.Controls.OfType(Of NumericUpDown)().First().Value = 2
+                      диалог.Controls.OfType(Of Button)().First(Function(к) к.Text = "Просмотр").PerformClick()
+                  End Sub)
+        Dim просмотр = _сеанс.Окно(Of ОкноПредпросмотраПечати)()
+        _сеанс.На(Sub() просмотр.Close())
+        Assert.Equal(2, Настройки.Default.ПечатьКопий)
+        Assert.False(ЕстьСообщение())
+    End Sub
 End Class
