@@ -327,6 +327,18 @@ Public Class ОтчётныеФормыТесты
             с.На(Sub() ПунктМеню(меню, "Справка без НДС").PerformClick())
             Отчёт(Function(ф) ф IsNot справка AndAlso ф.ЗапросДляОтчФормы = команда AndAlso ф.СтрокиДляЭкспорта().Count > 0)
 
+            ' «Настроить избранное…»: название, исправленное в таблице, — новое название пункта.
+            с.Главное.BeginInvoke(New MethodInvoker(Sub() ПунктМеню(меню, "Настроить избранное…").PerformClick()))
+            Dim настройка = с.Окно(Of Form)(Function(ф) ф.Text = "Настроить избранное")
+            с.На(Sub()
+                     Dim таблица = настройка.Controls.OfType(Of DataGridView)().Single()
+                     таблица.CurrentCell = таблица.Rows(0).Cells(0)
+                     таблица.BeginEdit(True)
+                     таблица.EditingControl.Text = "Справка"
+                     CType(настройка.AcceptButton, Button).PerformClick()
+                 End Sub)
+            Сеанс.Ждать(Function() с.На(Function() меню.DropDownItems.OfType(Of ToolStripMenuItem)().Any(Function(п) п.Text = "Справка")))
+
             ' Ctrl+Q: поиск по словам среди пунктов меню, Enter выполняет выбранный.
             с.Главное.BeginInvoke(New MethodInvoker(Sub() КлавишаГлавного(Keys.Control Or Keys.Q)))
             Dim поиск = с.Окно(Of ПоискКоманд)()
