@@ -26,13 +26,16 @@ Public Class РедакторОбновлениеПечатьТесты
             _сеанс.Главное.BeginInvoke(Sub() _сеанс.Главное.ОткрытьФайлВРедакторе(путь))
             Dim редактор = _сеанс.Окно(Of РедакторСкриптов)(Function(р) р.ПутьФайла = путь)
             Assert.False(ЕстьСообщение())
+            Dim текст = _сеанс.На(Function() редактор.Controls.OfType(Of RichTextBox)().Single())
+            ' Раскраска может закончиться после показа окна: ключевое слово окрашено иначе, чем имя.
+            Сеанс.Ждать(Function() _сеанс.На(Function()
+                                                 текст.Select(текст.Text.IndexOf("PRINT"), 1)
+                                                 Dim цветСлова = текст.SelectionColor
+                                                 текст.Select(текст.Text.IndexOf("TEST"), 1)
+                                                 Return текст.SelectionColor <> цветСлова
+                                             End Function), 10)
             _сеанс.На(Sub()
-                          Dim текст = редактор.Controls.OfType(Of RichTextBox)().Single()
                           Assert.Equal({"FORM TEST", "  PRINT ""Привет""", "END FORM", ""}, текст.Lines)
-                          текст.Select(текст.Text.IndexOf("PRINT"), 1)
-                          Dim цветСлова = текст.SelectionColor
-                          текст.Select(текст.Text.IndexOf("TEST"), 1)
-                          Assert.NotEqual(текст.SelectionColor, цветСлова)
                           ' Номера строк нарисованы на полосе слева: на ней не один цвет фона.
                           Dim полоса = редактор.Controls.OfType(Of Panel)().Single()
                           Assert.True(полоса.Visible)
