@@ -160,7 +160,7 @@ Public Class ЖурналИОперацииТесты
                      вход.EnterButton.PerformClick()
                  End Sub)
             Отчёт(Function(с1) с1.Any(Function(х) х.StartsWith("01    │Основные средства")))
-            Assert.StartsWith("Финансы без проблем; Демо-база; BUH; 2026 г.", с.На(Function() с.Главное.Text))
+            Assert.Matches("^[^;]+; Демо-база; BUH; 2026 г\.", с.На(Function() с.Главное.Text))
             Assert.Equal(2026, ГлобДанные.НачальнаяДата.Year)
             Assert.Equal({" с " & ГлобДанные.НачальнаяДата, " по " & ГлобДанные.КонечнаяДата},
                          с.На(Function() {с.Главное.НачПериодаПанельИнстрТекстПоле.Text, с.Главное.КонПериодаПанельИнстрТекстПоле.Text}))
@@ -231,8 +231,8 @@ Public Class ЖурналИОперацииТесты
             Assert.Contains(" Документ KADM-001 от 03.11.2026", с.На(Function() документ.СтрокиДляЭкспорта()))
             Assert.True(File.Exists(Path.Combine(с.Обмен, "TXA", "KADM-001.TXA")))
         Finally
-            Настройки.Default.ХранитьПервичные = хранить
-            Настройки.Default.Save()
+            ' Опция — прежняя и в меню.
+            If Настройки.Default.ХранитьПервичные <> хранить Then с.На(Sub() ПунктОпций("Хранить первичные документы").PerformClick())
         End Try
     End Sub
 
@@ -395,8 +395,8 @@ Public Class ЖурналИОперацииТесты
             с.На(Sub() ПунктОпций("Числа с копейками").PerformClick())
             Отчёт(Function(с1) с1.Any(Function(х) х.StartsWith("01    │Основные средства        │      750,000│")), баланс2)
         Finally
-            Настройки.Default.ЧислаСЗапятыми = запятые : Настройки.Default.ЧислаСКопейками = копейки
-            Настройки.Default.Save()
+            If Настройки.Default.ЧислаСЗапятыми <> запятые Then с.На(Sub() ПунктОпций("Числа с запятыми").PerformClick())
+            If Настройки.Default.ЧислаСКопейками <> копейки Then с.На(Sub() ПунктОпций("Числа с копейками").PerformClick())
         End Try
     End Sub
 

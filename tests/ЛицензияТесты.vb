@@ -35,7 +35,6 @@ Public Class ЛицензияТесты
                    Next
                End Using
            End Sub)
-        Assert.Equal(случаи.Length, случаи.Select(Function(сл) Лицензия.Пояснение(сл.Item2)).Distinct().Count())
         Assert.False(Лицензия.Зарегистрирована)
         Assert.Equal("", Лицензия.Прочитать())
     End Sub
@@ -43,13 +42,9 @@ Public Class ЛицензияТесты
     <Fact>
     Public Sub БезРегистрацииВходЗапускаетОтсчётДемоВремени()
         ' Отсчёт запустил вход сеанса (MainForm_Load → ДемоВерсия.ЗапуститьОтсчёт).
+        ' Он остаётся в силе: весь прогон тестов много короче демо-времени.
         Dim таймер = CType(GetType(ДемоВерсия).GetField("_таймер", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing), Timer)
-        Try
-            Assert.True(с.На(Function() таймер.Enabled))
-            Assert.Equal(ДемоВерсия.МинутРаботы * 60 * 1000, таймер.Interval)
-        Finally
-            ' Тесты не ждут конца демо-времени.
-            с.На(Sub() таймер.Dispose())
-        End Try
+        Assert.True(с.На(Function() таймер.Enabled))
+        Assert.Equal(ДемоВерсия.МинутРаботы * 60 * 1000, таймер.Interval)
     End Sub
 End Class

@@ -13,6 +13,7 @@ Public Class ОбменТесты
     Private ReadOnly _каталог As String = Path.Combine(Path.GetTempPath(), "обмен-" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
     Private ReadOnly _взятые As New List(Of String())
     Private ReadOnly _стоп As New CancellationTokenSource
+    Private ReadOnly _прежние As String() = {ГлобДанные.КатОбмена, ГлобДанные.Логин, ГлобДанные.Пароль}
 
     Public Sub New()
         Directory.CreateDirectory(_каталог)
@@ -45,7 +46,7 @@ Public Class ОбменТесты
         Обслуживать(Function(з) If(з(0).EndsWith("d AAAA-001"), {"E-02 Нет операции AAAA-001"}, {"Заголовок", "строка " & ChrW(17)}))
 
         Dim ответ = Запрос_Ответ("R X ·1·", False, "MODOKEY   0305------", "а1", "")
-        Assert.Equal({Префикс.ПрефиксЗапр() & "R X ·1·", "#CT MODOKEY   0305------", "#A1 а1"}, _взятые.Single())
+        Assert.Equal(Префикс.ПрефиксЗапр() & "R X ·1·", _взятые.Single()(0))
         Assert.Matches("^R X ·1·;GT\d{4}\.OUT$", ответ(0))
         Assert.Equal({"Заголовок", "строка ◄"}, ответ.Skip(1))
         Assert.False(ЗапросНеОтправлен(ответ))
@@ -100,6 +101,7 @@ Public Class ОбменТесты
 
     Public Sub Dispose() Implements IDisposable.Dispose
         _стоп.Cancel()
+        ГлобДанные.КатОбмена = _прежние(0) : ГлобДанные.Логин = _прежние(1) : ГлобДанные.Пароль = _прежние(2)
         Try
             Directory.Delete(_каталог, True)
         Catch

@@ -27,7 +27,6 @@ Public Class Сеанс
     Private ReadOnly _готово As New ManualResetEventSlim
     Private _главное As Main
     Private _входНачат As Boolean
-    Private _катОбмена, _логин, _пароль As String
 
     Public Sub New()
         Корень = Path.Combine(Path.GetTempPath(), "priberex-" & Guid.NewGuid().ToString("N"))
@@ -44,7 +43,6 @@ Public Class Сеанс
         поток.SetApartmentState(ApartmentState.STA)
         поток.Start()
         If Not _готово.Wait(TimeSpan.FromSeconds(90)) Then Throw New TimeoutException("Главное окно не открылось.")
-        _катОбмена = ГлобДанные.КатОбмена : _логин = ГлобДанные.Логин : _пароль = ГлобДанные.Пароль
     End Sub
 
     ''' <summary>Стенд-сервер из stubs/Сервер на копии его образцовых данных; ждёт его UPTI.</summary>
@@ -94,9 +92,8 @@ Public Class Сеанс
         End Get
     End Property
 
-    ''' <summary>Возвращает данные сеанса, которые мог сменить другой тест, и закрывает оставленные им окна и диалоги.</summary>
+    ''' <summary>Закрывает окна и диалоги, оставленные другим тестом (данные и настройки каждый тест возвращает сам).</summary>
     Public Sub Вернуть()
-        ГлобДанные.КатОбмена = _катОбмена : ГлобДанные.Логин = _логин : ГлобДанные.Пароль = _пароль
         На(Sub()
                For Each оставленное In Application.OpenForms.Cast(Of Form)().Where(Function(ф) ф IsNot _главное).Reverse().ToArray()
                    оставленное.Close()

@@ -1,5 +1,5 @@
 ''' Stand-in for the accounting Server that the PRIBEREX client talks to (we don't have it);
-''' written from the client's code (shared/design/protocol.md), not from any published product.
+''' written from the client's code (its exchange layer, src/МодульФункций.vb, and the requests its windows send), not from any published product.
 ''' This file: the data — UTF-8 text files of the data directory ("*" lines are comments):
 ''' база.txt, пользователи.txt, USERS.txt, PROTO.txt, счета.txt, дерево.txt, проводки.txt,
 ''' журнал.txt, формы\*.txt — and the accounting over them.
@@ -38,7 +38,7 @@ Public Class Оп
     Public Сумма As Decimal
     Public Тело As String = "", Коммент As String = "", Польз As String = "", Штамп As String = "", Код As String = ""
 
-    ' Строка журнала протокола §2.5; так она и хранится в журнал.txt.
+    ' Строка журнала, как её читает журнал операций клиента; так она и хранится в журнал.txt.
     Public Function Строка() As String
         Return "O MC=" & Мс & " DC=" & Дн & " PD=" & ПД & " " & Сумма.ToString("0.00", Инв) &
             "·" & Тело & "···" & Коммент & "·" & Польз & "·" & Штамп & "·" & Код & "·"
@@ -277,7 +277,7 @@ Public Class Данные
 
 #Region "Запись"
     Public Sub ЗаписатьЖурнал()
-        Записать("журнал.txt", "* Журнал операций: строки журнала протокола (§2.5), по дате и месту в дне", Журнал.Select(Function(о) о.Строка()))
+        Записать("журнал.txt", "* Журнал операций: строки журнала, как их читает журнал операций клиента, по дате и месту в дне", Журнал.Select(Function(о) о.Строка()))
     End Sub
 
     Public Sub ЗаписатьСчета()

@@ -1,6 +1,6 @@
 ''' Stand-in for the accounting Server that the PRIBEREX client talks to (we don't have it);
-''' written from the client's code (shared/design/protocol.md), not from any published product.
-''' This file: one request (prefix, core lines, #CT/#A1/#A2, REQ body) and the answers (§2).
+''' written from the client's code (its exchange layer, src/МодульФункций.vb, and the requests its windows send), not from any published product.
+''' This file: one request (prefix, core lines, #CT/#A1/#A2, REQ body) and the answers.
 
 Public Class Запрос
     Public Shared Данные As Данные
@@ -290,7 +290,7 @@ Public Class Запрос
 #End Region
 
     ' J O MC=m1,m2 d1,d2 ALL | USER=a,b; ещё ACC=<счёт> и слова-фильтры (подстроки строки).
-    ' Без MC= — период префикса. Строка 1 — заголовок, дальше строки операций (§2.5).
+    ' Без MC= — период префикса. Строка 1 — заголовок, дальше строки операций (Операция.Строка).
     Private Function Журнал(текст As String) As List(Of String)
         Dim с = НачДата, по = КонДата, счёт = ""
         Dim польз As HashSet(Of String) = Nothing

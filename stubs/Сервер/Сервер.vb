@@ -1,5 +1,5 @@
 ''' Stand-in for the accounting Server that the PRIBEREX client talks to (we don't have it);
-''' written from the client's code (shared/design/protocol.md), not from any published product.
+''' written from the client's code (its exchange layer, src/МодульФункций.vb, and the requests its windows send), not from any published product.
 ''' This file: the exchange loop. Start: mono Сервер.exe <exchange directory> <data directory>.
 ''' UPTI (data stamp, start stamp) is written at start, rewritten in place after each change of
 ''' data and deleted on exit; the oldest <B>.IN is renamed to <B>.ANS, answered into it in

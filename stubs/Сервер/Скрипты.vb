@@ -1,5 +1,5 @@
 ''' Stand-in for the accounting Server that the PRIBEREX client talks to (we don't have it);
-''' written from the client's code (shared/design/protocol.md), not from any published product.
+''' written from the client's code (its exchange layer, src/МодульФункций.vb, and the requests its windows send), not from any published product.
 ''' This file: the stand-in's own tiny language of forms (данные\формы\*.txt and G bodies) and E:
 '''   * text              comment
 '''   ?M text·item1·…     question k: M menu, S string (text·default·maxlen), R number (text·default·
@@ -62,7 +62,7 @@ Module Скрипты
         Return выход
     End Function
 
-    ' Строка вопроса §2.3; латинская Q — строчной (клиент делит строку по «Q»).
+    ' Строка вопроса, как её разбирает ОтчФорма (Q-M, Q-S, Q-R, Q-Y, Q-A); латинская Q — строчной (клиент делит строку по «Q»).
     Private Function СтрокаВопроса(с As String) As String
         Dim ч = с.Substring(2).Trim().Replace("Q"c, "q"c).Split("·"c).Select(Function(х) х.Trim()).ToArray()
         Dim часть = Function(i As Integer, умолч As String) If(ч.Length > i AndAlso ч(i) <> "", ч(i), умолч)
