@@ -208,24 +208,39 @@ Public Class ОпцииИОкнаТесты
     End Sub
 
     <Fact>
-    Public Sub КалькуляторСчитаетСамАИмяСчётаСпрашиваетУСервера()
+    Public Sub КалькуляторСчитаетСамАИмяСчётаИФункциюИзМенюСпрашиваетУСервера()
         _с.На(Sub() Клавиша(Keys.Control Or Keys.F3))
         Dim калькулятор = _с.Окно(Of Калькулятор)()
         Dim ввод = _с.На(Function() калькулятор.Controls.OfType(Of TextBox)().First(Function(т) Not т.ReadOnly))
         Dim история = _с.На(Function() калькулятор.Controls.OfType(Of ListBox)().Single())
-        ' Выражение и Enter в его поле; результат — когда строка с ним встала в историю.
-        Dim вычислить = Function(выражение As String)
+        Dim меню = CType(GetType(Калькулятор).GetField("_менюФункций", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(калькулятор), ContextMenuStrip)
+        ' Выражение (из меню — как пользователь: «Функции…», затем пункт) и Enter в его поле; результат — когда строка
+        ' с ним встала в историю.
+        Dim вычислить = Function(выражение As String, изМеню As Boolean)
                             _с.Главное.BeginInvoke(New MethodInvoker(
                                 Sub()
-                                    ввод.Text = выражение
+                                    ввод.Text = If(изМеню, "", выражение)
+                                    If изМеню Then
+                                        калькулятор.Controls.OfType(Of Button)().First(Function(к) к.Text = "Функции…").PerformClick()
+                                        меню.Items.OfType(Of ToolStripMenuItem)().First(Function(п) п.Text.StartsWith(выражение & " ")).PerformClick()
+                                    End If
                                     GetType(Control).GetMethod("OnKeyDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(ввод, {New KeyEventArgs(Keys.Enter)})
                                 End Sub))
                             Сеанс.Ждать(Function() _с.На(Function() история.Items.Count > 0 AndAlso CStr(история.Items(0)).StartsWith(выражение & "  =  ")))
                             Return _с.На(Function() калькулятор.Controls.OfType(Of TextBox)().First(Function(т) т.ReadOnly).Text)
                         End Function
-        Assert.Equal("14.00", вычислить("2+3*4"))
-        Assert.Equal("Касса", вычислить("[n2 50]"))
+        Assert.Equal("14.00", вычислить("2+3*4", False))
+        Assert.Equal("Касса", вычислить("[n2 50]", False))
         Assert.Equal({"[n2 50]  =  Касса", "2+3*4  =  14.00"}, _с.На(Function() история.Items.Cast(Of String)().Take(2).ToArray()))
+
+        ' [AK 70] — кредит 70 с начала года по конец периода (декабрь): ноябрьское начисление 40000 + 30000.
+        Dim начало = ГлобДанные.НачальнаяДата, конец = ГлобДанные.КонечнаяДата
+        Try
+            ГлобДанные.НачальнаяДата = New Date(2026, 12, 1) : ГлобДанные.КонечнаяДата = New Date(2026, 12, 31)
+            Assert.Equal("70000.00", вычислить("[AK 70]", True))
+        Finally
+            ГлобДанные.НачальнаяДата = начало : ГлобДанные.КонечнаяДата = конец
+        End Try
     End Sub
 
     <Fact>

@@ -8,12 +8,18 @@
 '''   @X template         the template per subaccount of X (X itself if none; @* all synthetic), ^0 = it
 '''   other lines         output (N: lines too) with ^k = answer k and [fn args]: [n2 X] name, [s0 X] [d X]
 '''                       [c X] [s X] opening, debit, credit, closing of the period (plain numbers),
+'''                       the calculator's [N1 X] [NA X] code (and name), [BA X] [OD X] [OK X] [EA X] as
+'''                       s0 d c s ([OD X,m1,m2]: months m1..m2), [AD X] [AK X] from January, [MD X] [MK X]
+'''                       the last month, [ED X] [EK X] subaccounts' debit/credit closings, [sed v,n] v = n
+'''                       (v by name in arithmetic),
 '''                       [f x] number in the prefix format, [e expr] arithmetic, [r w text] [l w text]
 '''                       aligned right/left in w, [per] [user] [name] [a1] [a2] [ctx] [date].
 
 Module Скрипты
-    Private ReadOnly Функции As String() = {"n2", "s0", "d", "c", "s", "f", "e", "r", "l", "per", "user", "name", "a1", "a2", "ctx", "date"}
+    Private ReadOnly Функции As String() = {"n2", "s0", "d", "c", "s", "n1", "na", "ba", "od", "ok", "ea", "ad", "ak", "md", "mk", "ed", "ek", "sed", "f", "e", "r", "l", "per", "user", "name", "a1", "a2", "ctx", "date"}
     Private ReadOnly Условие As New Regex("^([+-])(\d+)(=(\S*))?\s")
+    ' Переменные [sed имя,значение]: общие на время работы, в выражениях — по имени.
+    Private ReadOnly Переменные As New Dictionary(Of String, Decimal)
 
     Public Function Лев(с As String, ширина As Integer) As String
         Return If(с.Length > ширина, с.Substring(0, ширина), с.PadRight(ширина))
@@ -108,12 +114,24 @@ Module Скрипты
         Dim д = Запрос.Данные
         Dim х As Decimal
         Select Case имя
-            Case "n2"
+            Case "n2", "n1", "na"
                 Dim сч = д.НайтиСчёт(арг)
-                Return If(сч Is Nothing, "?", сч.Имя)
-            Case "s0", "d", "c", "s"
-                If д.НайтиСчёт(арг) Is Nothing Then Return "0"
-                Return д.Обороты(арг, з.НачДата, з.КонДата)(Array.IndexOf({"s0", "d", "c", "s"}, имя)).ToString(Инв)
+                Return If(сч Is Nothing, "?", If(имя = "n1", сч.Код, If(имя = "na", сч.Код & " ", "") & сч.Имя))
+            Case "s0", "d", "c", "s", "ba", "od", "ok", "ea", "ad", "ak", "md", "mk", "ed", "ek"
+                Dim ч = арг.Split(","c), сч = ч(0).Trim()
+                If д.НайтиСчёт(сч) Is Nothing Then Return "0"
+                ' A… — с начала года, [OD X,m1,m2] — за месяцы m1..m2, M… — последний месяц периода.
+                Dim с = If(имя(0) = "a"c, New Date(д.Год, 1, 1), з.НачДата), по = з.КонДата
+                If ч.Length > 2 Then с = New Date(д.Год, CInt(Val(ч(1))), 1) : по = New Date(д.Год, CInt(Val(ч(2))), 1).AddMonths(1).AddDays(-1)
+                If имя(0) = "m"c Then с = New Date(по.Year, по.Month, 1)
+                ' ED/EK — развёрнутое сальдо: дебетовые (кредитовые) сальдо субсчетов на конец.
+                If имя = "ed" OrElse имя = "ek" Then Return СчетаЦикла(сч).Sum(Function(к) Math.Max(0D, If(имя = "ed", 1, -1) * д.Обороты(к, с, по)(3))).ToString(Инв)
+                Return д.Обороты(сч, с, по)(Array.FindIndex({"s0 ba", "d od ad md", "c ok ak mk", "s ea"}, Function(г) г.Split(" "c).Contains(имя))).ToString(Инв)
+            Case "sed"
+                Dim ч = арг.Split({","c}, 2)
+                If ч.Length < 2 OrElse Not Арифметика(ч(1), х) Then Return "?"
+                Переменные(ч(0).Trim().ToLowerInvariant()) = х
+                Return ЧислоВСтроку(х)
             Case "f"
                 Return If(Decimal.TryParse(арг, NumberStyles.Number, Инв, х), з.Число(х), арг)
             Case "e"
@@ -190,12 +208,12 @@ Module Скрипты
 #End Region
 
 #Region "Выражения (E)"
-    ' E <выражение>: число, имя счёта для [n2 X] или строка E-.
+    ' E <выражение>: число, обозначение или имя счёта для [n1 X], [n2 X], [na X] или строка E-.
     Public Function Вычислить(выражение As String, з As Запрос) As String
-        Dim м = Regex.Match(выражение, "^\[\s*n2\s+(\S+)\s*\]$", RegexOptions.IgnoreCase)
+        Dim м = Regex.Match(выражение, "^\[\s*(n[12a])\s+(\S+)\s*\]$", RegexOptions.IgnoreCase)
         If м.Success Then
-            Dim сч = Запрос.Данные.НайтиСчёт(м.Groups(1).Value)
-            Return If(сч Is Nothing, "E-02 Нет счёта " & м.Groups(1).Value, сч.Имя)
+            If Запрос.Данные.НайтиСчёт(м.Groups(2).Value) Is Nothing Then Return "E-02 Нет счёта " & м.Groups(2).Value
+            Return Функция(м.Groups(1).Value & " " & м.Groups(2).Value, з)
         End If
         Dim х As Decimal
         Try
@@ -265,6 +283,8 @@ Module Скрипты
                 Return х
         End Select
         Dim м = Regex.Match(т.Substring(п), "^\d+([.,]\d+)?")
+        Dim имя = Regex.Match(т.Substring(п), "^[^\W\d]\w*").Value.ToLowerInvariant()
+        If Not м.Success AndAlso Переменные.ContainsKey(имя) Then п += имя.Length : Return Переменные(имя)
         If Not м.Success Then Throw New FormatException()
         п += м.Length
         Return Decimal.Parse(м.Value.Replace(","c, "."c), Инв)
