@@ -26,6 +26,7 @@ echo "Рабочий каталог: $work; пользователи ADMIN (па
 
 cd "$work"
 export MONO_IOMAP=all
+export LANG=ru_RU.UTF-8
 client="$root/src/bin/Debug/net48/PRIBEREX.exe"
 if [ -n "${DISPLAY:-}" ]; then
     mono "$client"

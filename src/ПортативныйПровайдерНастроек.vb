@@ -30,11 +30,16 @@ Public Class ПортативныйПровайдерНастроек
     End Function
 
     Public Overrides Sub SetPropertyValues(context As SettingsContext, collection As SettingsPropertyValueCollection)
+        ' Mono пишет размер шрифта в текущей культуре («9,5pt» под ru-RU), а читает в инвариантной:
+        ' значения пишутся под инвариантной культурой.
+        Dim культура = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = Globalization.CultureInfo.InvariantCulture
         For Each значение As SettingsPropertyValue In collection
             If значение.IsDirty OrElse ФайлНастроек.Прочитать(значение.Name) IsNot Nothing Then
                 ФайлНастроек.Записать(значение.Name, CStr(значение.SerializedValue))
             End If
         Next
+        Threading.Thread.CurrentThread.CurrentCulture = культура
         ФайлНастроек.Сохранить()
     End Sub
 End Class

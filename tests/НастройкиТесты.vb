@@ -16,6 +16,7 @@ Public Class НастройкиТесты
         Настройки.Default.Reload()
         Настройки.Default.ШирДочФормы = 1234
         Настройки.Default.ТёмнаяТема = True
+        Настройки.Default.ШрифтЖурнала = New Font("DejaVu Sans", 9.5F)    ' размер с дробью — в инвариантной записи
         Настройки.Default.Save()
         Assert.True(File.Exists(ФайлНастроек.Путь))
 
@@ -24,6 +25,7 @@ Public Class НастройкиТесты
 
         Assert.Equal(1234, Настройки.Default.ШирДочФормы)
         Assert.True(Настройки.Default.ТёмнаяТема)
+        Assert.Equal(9.5F, Настройки.Default.ШрифтЖурнала.Size)
         Assert.Equal("1234", ФайлНастроек.Прочитать("ШирДочФормы"))
         Assert.Null(ФайлНастроек.Прочитать("ЛевГлОкна"))
         Assert.Equal(0, Настройки.Default.ЛевГлОкна)
