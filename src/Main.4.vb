@@ -355,6 +355,11 @@ Partial Public Class Main
     ''' <summary>Одна страница: строки обрезаются по ширине поля, знак \f (ChrW(12)) начинает новую страницу.</summary>
     Private Sub Печать_СтраницаДокумента(sender As Object, e As PrintPageEventArgs)
         Using Шрифт As New Font(_печатьИмяШрифта, _печатьРазмерШрифта, FontStyle.Regular, GraphicsUnit.Point)
+            ' Mono draws and measures text on the printer in points whatever the PageUnit, so the
+            ' page is laid out in points, where Windows agrees. MarginBounds is in hundredths of an
+            ' inch and is turned into points: 100 hundredths are 72 points.
+            e.Graphics.PageUnit = GraphicsUnit.Point
+            Dim Поля As New RectangleF(e.MarginBounds.Left * 0.72F, e.MarginBounds.Top * 0.72F, e.MarginBounds.Width * 0.72F, e.MarginBounds.Height * 0.72F)
             Dim ВысотаСтроки As Single = Шрифт.GetHeight(e.Graphics)
             Dim Формат As StringFormat = StringFormat.GenericTypographic
             ' One character's width is the width of 80 "X" divided by 80, which averages out
@@ -363,13 +368,13 @@ Partial Public Class Main
             Dim ШиринаЗнака As Single = e.Graphics.MeasureString(New String("X"c, 80), Шрифт, Integer.MaxValue, Формат).Width / 80.0F
             ' Example: 80 X measuring 600 units give 7.5 per character, so a margin width of 750
             ' holds 100 characters.
-            Dim ЗнаковНаСтроку As Integer = CInt(Math.Floor(e.MarginBounds.Width / ШиринаЗнака))
+            Dim ЗнаковНаСтроку As Integer = CInt(Math.Floor(Поля.Width / ШиринаЗнака))
             ' At least one character is kept per line even when the margins are narrower than one
             ' character.
             If ЗнаковНаСтроку < 1 Then ЗнаковНаСтроку = 1
 
-            Dim Верх As Single = e.MarginBounds.Top
-            Dim Низ As Single = e.MarginBounds.Bottom
+            Dim Верх As Single = Поля.Top
+            Dim Низ As Single = Поля.Bottom
 
             ' The loop stops before a line whose full height would cross the bottom margin.
             While _индексПечати < _строкиПечати.Count AndAlso Верх + ВысотаСтроки <= Низ
@@ -395,7 +400,7 @@ Partial Public Class Main
                     Dim ДоЛиста As String = Строка.Substring(0, ПозицияЛиста)
                     Dim ПослеЛиста As String = Строка.Substring(ПозицияЛиста + 1)
                     If ДоЛиста.Length > ЗнаковНаСтроку Then ДоЛиста = ДоЛиста.Substring(0, ЗнаковНаСтроку)
-                    If ДоЛиста.Length > 0 Then e.Graphics.DrawString(ДоЛиста, Шрифт, Brushes.Black, e.MarginBounds.Left, Верх, Формат)
+                    If ДоЛиста.Length > 0 Then e.Graphics.DrawString(ДоЛиста, Шрифт, Brushes.Black, Поля.Left, Верх, Формат)
                     If ПослеЛиста.Length > 0 Then _строкиПечати.Insert(_индексПечати, ПослеЛиста)
                     e.HasMorePages = True
                     Return
@@ -403,7 +408,7 @@ Partial Public Class Main
 
                 ' Long lines are cut at the margin, not wrapped.
                 If Строка.Length > ЗнаковНаСтроку Then Строка = Строка.Substring(0, ЗнаковНаСтроку)
-                If Строка.Length > 0 Then e.Graphics.DrawString(Строка, Шрифт, Brushes.Black, e.MarginBounds.Left, Верх, Формат)
+                If Строка.Length > 0 Then e.Graphics.DrawString(Строка, Шрифт, Brushes.Black, Поля.Left, Верх, Формат)
 
                 Верх += ВысотаСтроки
             End While
@@ -569,16 +574,19 @@ Partial Public Class Main
         If ширинаСотых <= 0 Then Return 0
         ' Measured on a 1×1 screen bitmap, not on the printer's Graphics, so the result can differ
         ' from what the page handler measures. The spare character covers part of that difference.
+        ' The width is taken in points, as the page handler measures it. Mono gives the same numbers
+        ' in any PageUnit, and its printer draws them as points.
         Using Экран As New Bitmap(1, 1)
             Using Г As Graphics = Graphics.FromImage(Экран)
+                Г.PageUnit = GraphicsUnit.Point
                 Using Проба As New Font(имяШрифта, кегль, FontStyle.Regular, GraphicsUnit.Point)
                     Dim ШиринаЗнака = Г.MeasureString(New String("X"c, 80), Проба, Integer.MaxValue, StringFormat.GenericTypographic).Width
                     If ШиринаЗнака <= 0 Then Return 0
-                    ' Pixels are turned into hundredths of an inch to match paper and margin
-                    ' sizes. Example: at 96 DPI, 80 X of 576 px give 7.2 px per character, i.e.
+                    ' Points are turned into hundredths of an inch to match paper and margin
+                    ' sizes. Example: 80 X of 432 points give 5.4 points per character, i.e.
                     ' 7.5 hundredths; a width of 727 gives floor(96.9) = 96, minus the spare
                     ' character 95.
-                    Dim ШиринаЗнакаДюймы As Double = ШиринаЗнака / 80.0 / Г.DpiX * 100 'в сотых дюйма
+                    Dim ШиринаЗнакаДюймы As Double = ШиринаЗнака / 80.0 / 72 * 100 'в сотых дюйма
                     Return CInt(Math.Floor(ширинаСотых / ШиринаЗнакаДюймы)) - 1
                 End Using
             End Using

@@ -85,8 +85,8 @@ Partial Public Class Main
 
             Dim обновитьОрион As Action = Sub()
                                               Dim авто As Boolean = chkFit.Checked
-                                              rbPortrait.Enabled = авто
-                                              rbLandscape.Enabled = авто
+                                              rbPortrait.Enabled = Not авто
+                                              rbLandscape.Enabled = Not авто
                                           End Sub
             ' The handler keeps the state in step with later changes, and the direct call sets the
             ' initial state.

@@ -1,7 +1,9 @@
-Imports System.Drawing.Printing
+Imports System.Globalization
 Imports System.IO
+Imports System.Reflection
 Imports System.Security.Cryptography
 Imports System.Text
+Imports System.Text.RegularExpressions
 
 ''' <summary>Редактор скриптов, обновление программы из папки «Обновление» и печать отчёта в очередь PDF.</summary>
 <Collection("Программа")>
@@ -76,53 +78,112 @@ Public Class РедакторОбновлениеПечатьТесты
         End Try
     End Sub
 
-    ' Заданий в истории CUPS, законченных и нет.
-    Private Shared Function ЗаданийПечати() As Integer
-        Using lpstat = Process.Start(New ProcessStartInfo("lpstat", "-W all -o") With {.UseShellExecute = False, .RedirectStandardOutput = True})
-            Return lpstat.StandardOutput.ReadToEnd().Split({ChrW(10)}, StringSplitOptions.RemoveEmptyEntries).Length
+    ' PDF из очереди «PDF» (cups-pdf пишет в ~/PDF), дописанный после начала и с меткой в тексте: слова с рамками
+    ' (pdftotext -bbox) и сведения о первой странице (pdfinfo). Метка отличает его от PDF других.
+    Private Shared Function НапечатанныйPDF(метка As String, начало As Date) As String()
+        Dim папка = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), "PDF")
+        Dim найден As String() = Nothing
+        Сеанс.Ждать(Function() Directory.Exists(папка) AndAlso Directory.GetFiles(папка, "*.pdf").Any(
+                        Function(pdf)
+                            If File.GetLastWriteTime(pdf) < начало OrElse Not File.ReadAllText(pdf, Encoding.ASCII).TrimEnd().EndsWith("%%EOF") Then Return False
+                            найден = {Вывод("pdftotext", "-bbox """ & pdf & """ -"), Вывод("pdfinfo", """" & pdf & """")}
+                            Return найден(0).Contains(метка)
+                        End Function), 60)
+        Return найден
+    End Function
+
+    Private Shared Function Вывод(программа As String, аргументы As String) As String
+        Using п = Process.Start(New ProcessStartInfo(программа, аргументы) With {.UseShellExecute = False, .RedirectStandardOutput = True, .StandardOutputEncoding = Encoding.UTF8})
+            Return п.StandardOutput.ReadToEnd()
         End Using
     End Function
 
     <Fact>
     Public Sub ПечатьОтчётаУходитВОчередьPDF()
-        ' Без очереди CUPS (.ci/printer) печатать некуда: проверять нечего.
-        If PrinterSettings.InstalledPrinters.Count = 0 Then Return
-        Dim заданий = ЗаданийПечати()
-        Dim ответ As New List(Of String) From {"R ТЕСТ;", " Счёт│Сумма", "│10│ 100.00│", "│51│  20.00│"}
+        Dim начало = Date.Now.AddSeconds(-2)
+        ' Отчёт длиннее листа. Первая строка не влезает в книжный лист, и подбор по ширине кладёт его альбомом.
+        Dim подбор = Настройки.Default.ПечатьАвтоПодбор
+        Настройки.Default.ПечатьАвтоПодбор = True
+        Dim метка = "P" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim ответ As New List(Of String) From {"R ТЕСТ;", метка & "-000 " & New String("="c, 62) & " " & метка & "-END"}
+        ответ.AddRange(Enumerable.Range(1, 100).Select(Function(н) метка & "-" & н.ToString("000") & " строка отчёта"))
         _сеанс.На(Sub()
                       Dim отчёт As New ОтчФорма With {.ЗапросДляОтчФормы = "R ТЕСТ", .ГотовыйОтвет = ответ, .MdiParent = _сеанс.Главное}
                       отчёт.Show()
                   End Sub)
-        Dim форма = _сеанс.Окно(Of ОтчФорма)(Function(ф) ф.СтрокиДляЭкспорта().Count = 3)
-        ' Как пользователь: «Документы» → «Печать»; сбой печати показал бы окно сообщения.
-        _сеанс.Главное.BeginInvoke(Sub()
-                                      форма.Activate()
-                                      _сеанс.Главное.ПечатьToolStripMenuItem.PerformClick()
-                                  End Sub)
-        Сеанс.Ждать(Function() ЗаданийПечати() > заданий OrElse ЕстьСообщение(), 30)
-        Assert.False(ЕстьСообщение())
+        Dim форма = _сеанс.Окно(Of ОтчФорма)(Function(ф) ф.СтрокиДляЭкспорта().Count = 101)
+        Dim слова As String
+        Try
+            ' Как пользователь: «Документы» → «Печать»; сбой печати показал бы окно сообщения.
+            _сеанс.Главное.BeginInvoke(Sub()
+                                          форма.Activate()
+                                          _сеанс.Главное.ПечатьToolStripMenuItem.PerformClick()
+                                      End Sub)
+            слова = НапечатанныйPDF(метка, начало)(0)
+            Assert.False(ЕстьСообщение())
+        Finally
+            Настройки.Default.ПечатьАвтоПодбор = подбор
+        End Try
+        ' Напечатана каждая строка, длинная — целиком.
+        For н = 0 To 100
+            Assert.Contains(">" & метка & "-" & н.ToString("000") & "<", слова)
+        Next
+        Assert.Contains(">" & метка & "-END<", слова)
+        ' Ни одно слово не выходит за поля листа (в пунктах; 3 пт допуска на очертания букв).
+        Dim число = Function(т As String) Double.Parse(т, CultureInfo.InvariantCulture)
+        Dim поля As Настройки = Настройки.Default
+        For Each лист As Match In Regex.Matches(слова, "<page width=""([\d.]+)"" height=""([\d.]+)"">(.*?)</page>", RegexOptions.Singleline)
+            For Each слово As Match In Regex.Matches(лист.Groups(3).Value, "xMin=""([\d.]+)"" yMin=""([\d.]+)"" xMax=""([\d.]+)"" yMax=""([\d.]+)"">([^<]*)<")
+                Dim г = Function(к As Integer) число(слово.Groups(к).Value)
+                Assert.True(г(1) > поля.ПечатьПолеЛево * 0.72 - 3 AndAlso г(2) > поля.ПечатьПолеВерх * 0.72 - 3 AndAlso
+                            г(3) < число(лист.Groups(1).Value) - поля.ПечатьПолеПраво * 0.72 + 3 AndAlso
+                            г(4) < число(лист.Groups(2).Value) - поля.ПечатьПолеНиз * 0.72 + 3, слово.Value)
+            Next
+        Next
     End Sub
 
     <Fact>
     Public Sub ПечатьСПараметрамиСохраняетИхАПросмотрПоказываетСтраницы()
-        If PrinterSettings.InstalledPrinters.Count = 0 Then Return
-        Dim ответ As New List(Of String) From {"R ТЕСТ;", " Счёт│Сумма", "│10│ 100.00│"}
+        Dim начало = Date.Now.AddSeconds(-2)
+        Dim метка = "P" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim копий = Настройки.Default.ПечатьКопий, альбомная = Настройки.Default.ПечатьАльбомная, подбор = Настройки.Default.ПечатьАвтоПодбор
+        Dim ответ As New List(Of String) From {"R ТЕСТ;", " Счёт│Сумма", "│10│ 100.00│ " & метка}
         _сеанс.На(Sub() Call New ОтчФорма With {.ЗапросДляОтчФормы = "R ТЕСТ", .ГотовыйОтвет = ответ, .MdiParent = _сеанс.Главное}.Show())
         Dim форма = _сеанс.Окно(Of ОтчФорма)(Function(ф) ф.СтрокиДляЭкспорта().Count = 2)
-        ' «Документы» → «Печать с параметрами…»: два комплекта, кнопка «Просмотр».
-        _сеанс.Главное.BeginInvoke(Sub()
-                                      форма.Activate()
-                                      _сеанс.Главное.ДокументыToolStripMenuItem.DropDownItems.Cast(Of ToolStripItem)().
-                                          First(Function(п) п.Text = "Печать с параметрами…").PerformClick()
-                                  End Sub)
-        Dim диалог = _сеанс.Окно(Of Form)(Function(ф) ф.Text = "Печать с параметрами")
-        _сеанс.На(Sub()
-                      диалог.Controls.OfType(Of NumericUpDown)().First().Value = 2
-                      диалог.Controls.OfType(Of Button)().First(Function(к) к.Text = "Просмотр").PerformClick()
-                  End Sub)
-        Dim просмотр = _сеанс.Окно(Of ОкноПредпросмотраПечати)()
-        _сеанс.На(Sub() просмотр.Close())
-        Assert.Equal(2, Настройки.Default.ПечатьКопий)
-        Assert.False(ЕстьСообщение())
+        Try
+            ' «Документы» → «Печать с параметрами…»: два комплекта, без подбора по ширине альбомный лист, кнопка «Просмотр».
+            _сеанс.Главное.BeginInvoke(Sub()
+                                          форма.Activate()
+                                          _сеанс.Главное.ДокументыToolStripMenuItem.DropDownItems.Cast(Of ToolStripItem)().
+                                              First(Function(п) п.Text = "Печать с параметрами…").PerformClick()
+                                      End Sub)
+            Dim диалог = _сеанс.Окно(Of Form)(Function(ф) ф.Text = "Печать с параметрами")
+            _сеанс.На(Sub()
+                          диалог.Controls.OfType(Of NumericUpDown)().First().Value = 2
+                          Dim группа = диалог.Controls.OfType(Of GroupBox)().First(Function(г) г.Text = "Ориентация и шрифт")
+                          группа.Controls.OfType(Of CheckBox)().Single().Checked = False
+                          Dim лист = группа.Controls.OfType(Of RadioButton)().First(Function(р) р.Text = "Альбомная")
+                          ' Как мышью: недоступный переключатель не выбрать.
+                          If лист.Enabled Then лист.Checked = True
+                          диалог.Controls.OfType(Of Button)().First(Function(к) к.Text = "Просмотр").PerformClick()
+                      End Sub)
+            Dim просмотр = _сеанс.Окно(Of ОкноПредпросмотраПечати)()
+            ' F5 в окне просмотра отправляет на печать.
+            _сеанс.На(Sub() GetType(Control).GetMethod("ProcessCmdKey", BindingFlags.NonPublic Or BindingFlags.Instance).
+                          Invoke(просмотр, New Object() {New Message With {.Msg = &H100}, Keys.F5}))
+            Dim сведения = НапечатанныйPDF(метка, начало)(1)
+            Assert.Equal(2, Настройки.Default.ПечатьКопий)
+            Assert.False(ЕстьСообщение())
+            ' Лист альбомный: шире, чем высок, если страница не повёрнута.
+            Dim размер = Regex.Match(сведения, "Page size:\s+([\d.]+) x ([\d.]+)")
+            Dim поворот = CInt(Regex.Match(сведения, "Page rot:\s+(\d+)").Groups(1).Value)
+            Assert.True((Double.Parse(размер.Groups(1).Value, CultureInfo.InvariantCulture) > Double.Parse(размер.Groups(2).Value, CultureInfo.InvariantCulture)) Xor (поворот Mod 180 = 90), сведения)
+        Finally
+            Настройки.Default.ПечатьКопий = копий
+            Настройки.Default.ПечатьАльбомная = альбомная
+            Настройки.Default.ПечатьАвтоПодбор = подбор
+            ' Диалог записал настройки в файл: записываются и прежние.
+            Настройки.Default.Save()
+        End Try
     End Sub
 End Class
