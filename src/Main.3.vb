@@ -33,6 +33,8 @@ Partial Public Class Main
 
             'Созданные в режиме «во весь экран» окна сразу разворачиваем
             ПодтвердитьПолноэкранныйРежим(окно)
+            'в режимах плитки и каскада — укладываем с остальными
+            If окно.MdiParent Is Me Then ПрименитьРаскладкуОкон()
 
             If Not Оформление.Системная Then ОформитьОкно(окно)
         Next
@@ -181,6 +183,8 @@ Partial Public Class Main
         If MessageBox.Show("Забыть всё, что вводилось в поля вопросов и в строку запроса?",
             "История полей", MessageBoxButtons.YesNo, MessageBoxIcon.Question) = System.Windows.Forms.DialogResult.Yes Then
             ПоляВвода.ОчиститьИсторию()
+            ИзбранноеКоманд.ОчиститьНедавние()
+            ПерестроитьМенюИзбранного()
         End If
     End Sub
 

@@ -180,11 +180,19 @@ Partial Public Class Main
 
         ЗаполнитьСетки(0)
 
+        ' The typed name is the name of the selected slot and of its list item.
+        AddHandler txtИмяФормы.TextChanged, Sub(s, ev_)
+                                                If txtИмяФормы.Text = If(формы(лбФормы.SelectedIndex), "") Then Return
+                                                формы(лбФормы.SelectedIndex) = txtИмяФормы.Text
+                                                лбФормы.Items(лбФормы.SelectedIndex) = If(txtИмяФормы.Text <> "", txtИмяФормы.Text, "(не задано)")
+                                            End Sub
+
         AddHandler лбФормы.SelectedIndexChanged, Sub(s, ev_)
-                                                      ' Records the index after filling, so the save after
-                                                      ' OK writes to the form whose records the grids
-                                                      ' show.
-                                                      If лбФормы.SelectedIndex >= 0 Then ЗаполнитьСетки(лбФормы.SelectedIndex) : текИндФормы = лбФормы.SelectedIndex
+                                                      ' The grids of the form left are kept before they
+                                                      ' are refilled. Records the index after filling, so
+                                                      ' the save after OK writes to the form whose records
+                                                      ' the grids show.
+                                                      If лбФормы.SelectedIndex >= 0 Then СохранитьЗаписиФормы(текИндФормы) : ЗаполнитьСетки(лбФормы.SelectedIndex) : текИндФормы = лбФормы.SelectedIndex
                                                  End Sub
 
         Dim нашёлКонфликт As Boolean : Dim сообщ As String

@@ -723,9 +723,9 @@ Partial Public Class ОтчФорма
         ПанельПовторныхЗапросов()
     End Sub
 
-    '...Режим исправления Вопроса Отчетной Формы
+    '...Режим исправления Вопроса Отчетной Формы (Q в списке формы; в поле ответа это буква)
     Private Sub Q_KeyDown(sender As Object, e As KeyEventArgs) Handles Me.KeyDown
-        If e.KeyCode = Keys.Q Then
+        If e.KeyCode = Keys.Q AndAlso ОтчФормаListBox.Focused Then
             ПанельПовторныхЗапросов()
         End If
     End Sub

@@ -331,7 +331,12 @@ Public Class ЖурОпераций
 
     Public Sub ПрименитьОформление()
         Font = My.Settings.ШрифтЖурнала
-        If _журналОперацийDataGridView IsNot Nothing Then _журналОперацийDataGridView.Font = My.Settings.ШрифтЖурнала
+        If _журналОперацийDataGridView IsNot Nothing Then
+            _журналОперацийDataGridView.Font = My.Settings.ШрифтЖурнала
+            ' Mono takes the cell font from the cell styles, not from the grid's Font.
+            _журналОперацийDataGridView.DefaultCellStyle.Font = My.Settings.ШрифтЖурнала
+            _журналОперацийDataGridView.ColumnHeadersDefaultCellStyle.Font = My.Settings.ШрифтЖурнала
+        End If
         МодульФункций.ПодогнатьПанельПоиска(ПанельПоиска)
     End Sub
 
@@ -637,6 +642,9 @@ Public Class ЖурОпераций
             .AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.None
             .AutoSizeRowsMode = DataGridViewAutoSizeRowsMode.DisplayedCellsExceptHeaders
             .Size = New Size(My.Settings.ШирДочФормы, My.Settings.ВысДочФормы)
+            ' Mono takes the cell font from the cell styles, set once when the grid is made.
+            .DefaultCellStyle.Font = My.Settings.ШрифтЖурнала
+            .ColumnHeadersDefaultCellStyle.Font = My.Settings.ШрифтЖурнала
 
             ' One full row at a time; every action works on CurrentRow.
             _журналОперацийDataGridView.SelectionMode = DataGridViewSelectionMode.FullRowSelect

@@ -38,9 +38,10 @@ Public Class ФормыНаКлиенте
 
     Private Shared Function ПутьКФорме(имя As String) As String
         Dim вРабочем As String = System.IO.Path.Combine(ФайлНастроек.РабочийКаталог, имя & ".RPT")
-        If System.IO.File.Exists(вРабочем) Then Return вРабочем
-        Dim вКаталогеПрограммы As String = System.IO.Path.Combine(Application.StartupPath, имя & ".RPT")
-        If System.IO.File.Exists(вКаталогеПрограммы) Then Return вКаталогеПрограммы
+        ' The file is found whatever the case of its name, the working folder first.
+        For Each путь In ФайлыФорм("*.RPT")
+            If String.Equals(System.IO.Path.GetFileNameWithoutExtension(путь), имя, StringComparison.OrdinalIgnoreCase) Then Return путь
+        Next
         ' When the form is in neither folder, the working-folder path is still returned. The
         ' caller's existence check then fails, and its message names that path.
         Return вРабочем
@@ -53,7 +54,8 @@ Public Class ФормыНаКлиенте
         Dim каталоги() As String = {Application.StartupPath, ФайлНастроек.РабочийКаталог}
         For Each каталог In каталоги
             If System.IO.Directory.Exists(каталог) Then
-                For Each полныйПуть In System.IO.Directory.GetFiles(каталог, маска)
+                ' The mask is matched without regard to case, as on Windows.
+                For Each полныйПуть In System.IO.Directory.GetFiles(каталог).Where(Function(п) System.IO.Path.GetFileName(п).ToUpperInvariant() Like маска)
                     перечень(System.IO.Path.GetFileName(полныйПуть)) = полныйПуть
                 Next
             End If

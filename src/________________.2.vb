@@ -240,12 +240,7 @@ Partial Public Class РедакторСкриптов
         Dim pDisp As IntPtr = IntPtr.Zero
         ' The document object comes from the RichEdit's OLE interface and Undo is called
         ' late-bound. The reference obtained here is released in the outer Finally.
-        Try
-            SendMessageУказатель(_редактор.Handle, EM_GETOLEINTERFACE, IntPtr.Zero, pDisp)
-        Catch
-            ' user32 недоступен (Mono) — журнал отката остаётся как есть
-            Return
-        End Try
+        SendMessageУказатель(_редактор.Handle, EM_GETOLEINTERFACE, IntPtr.Zero, pDisp)
         If pDisp = IntPtr.Zero Then Return
 
         Try
@@ -270,12 +265,8 @@ Partial Public Class РедакторСкриптов
         ' stops redrawing. Nested batches only bump the depth.
         If _глубинаПакета = 0 Then
             _активнаДоПакета = _подсветкаАктивна
-            Try
-                SendMessageТочка(_редактор.Handle, EM_GETSCROLLPOS, IntPtr.Zero, _прокруткаПакета)
-                SendMessage(_редактор.Handle, WM_SETREDRAW, IntPtr.Zero, IntPtr.Zero)
-            Catch
-                ' user32 недоступен (Mono) — пакет идёт без остановки перерисовки
-            End Try
+            SendMessageТочка(_редактор.Handle, EM_GETSCROLLPOS, IntPtr.Zero, _прокруткаПакета)
+            SendMessage(_редактор.Handle, WM_SETREDRAW, IntPtr.Zero, IntPtr.Zero)
         End If
         _глубинаПакета += 1
         ' While a batch runs, the cursor handler and the deferred-colouring trigger do nothing.
@@ -290,12 +281,8 @@ Partial Public Class РедакторСкриптов
         If _глубинаПакета <= 0 Then
             ' The scroll position saved at the start of the batch is put back first. Selection
             ' jumps made inside the batch then leave the view where it was.
-            Try
-                SendMessageТочка(_редактор.Handle, EM_SETSCROLLPOS, IntPtr.Zero, _прокруткаПакета)
-                SendMessage(_редактор.Handle, WM_SETREDRAW, New IntPtr(1), IntPtr.Zero)
-            Catch
-                ' user32 недоступен (Mono) — перерисовка не останавливалась
-            End Try
+            SendMessageТочка(_редактор.Handle, EM_SETSCROLLPOS, IntPtr.Zero, _прокруткаПакета)
+            SendMessage(_редактор.Handle, WM_SETREDRAW, New IntPtr(1), IntPtr.Zero)
             If показатьКурсор Then
                 ДокрутитьДоКурсора()
             End If
@@ -334,11 +321,7 @@ Partial Public Class РедакторСкриптов
             колонок = CInt(Math.Ceiling((поз.X + ширина - клиент.Width) / ширина)) + 4
         End If
         If строк <> 0 OrElse колонок <> 0 Then
-            Try
-                SendMessage(_редактор.Handle, EM_LINESCROLL, New IntPtr(колонок), New IntPtr(строк))
-            Catch
-                _редактор.ScrollToCaret()
-            End Try
+            SendMessage(_редактор.Handle, EM_LINESCROLL, New IntPtr(колонок), New IntPtr(строк))
         End If
     End Sub
 
@@ -526,13 +509,9 @@ Partial Public Class РедакторСкриптов
         End If
     End Sub
 
-    ''' <summary>Первая видимая строка; без user32 (Mono) — строка знака в левом верхнем углу.</summary>
+    ''' <summary>Первая видимая строка (под Mono SendMessage отвечает 0).</summary>
     Private Function ПерваяВидимаяСтрока() As Integer
-        Try
-            Return SendMessage(_редактор.Handle, EM_GETFIRSTVISIBLELINE, IntPtr.Zero, IntPtr.Zero).ToInt32()
-        Catch
-            Return _редактор.GetLineFromCharIndex(_редактор.GetCharIndexFromPosition(New Point(1, 1)))
-        End Try
+        Return SendMessage(_редактор.Handle, EM_GETFIRSTVISIBLELINE, IntPtr.Zero, IntPtr.Zero).ToInt32()
     End Function
 
     Private Function КолвоСтрок() As Integer
@@ -597,6 +576,9 @@ Partial Public Class РедакторСкриптов
             _цветНомеров = Color.Gray
             _цветФонаНомеров = Color.WhiteSmoke
         End If
+        ' A new ForeColor recolours the whole text (so does the one «Оформление» sets when the window
+        ' is activated again), so the colouring is then made again.
+        Dim текстПерекрашен As Boolean = _редактор.ForeColor <> _цветОсновной
         _редактор.BackColor = _цветФона
         _редактор.ForeColor = _цветОсновной
         _панельНомеров.BackColor = _цветФонаНомеров
@@ -609,8 +591,9 @@ Partial Public Class РедакторСкриптов
         End If
         _панельНомеров.Invalidate()
         ' The light theme reads comment and special colours from settings. The signature
-        ' comparison recolours only when some colour or the on/off state differs.
-        If принудительно OrElse ПодписьРаскраски() <> _подписьРаскраски Then
+        ' comparison recolours only when some colour or the on/off state differs, or the text lost
+        ' its colours.
+        If принудительно OrElse текстПерекрашен OrElse ПодписьРаскраски() <> _подписьРаскраски Then
             If _подсветкаВключена Then
                 ПодсветитьВсе()
             Else
@@ -2085,11 +2068,7 @@ Partial Public Class РедакторСкриптов
             Dim сдвиг As Integer = Math.Max(0, строка - СтрокНадНайденным) - первая
             ' EM_LINESCROLL takes columns in wParam and lines in lParam; only lines are scrolled
             ' here.
-            Try
-                SendMessage(_редактор.Handle, EM_LINESCROLL, IntPtr.Zero, New IntPtr(сдвиг))
-            Catch
-                ' user32 недоступен (Mono) — к курсору докручивает ДокрутитьДоКурсора
-            End Try
+            SendMessage(_редактор.Handle, EM_LINESCROLL, IntPtr.Zero, New IntPtr(сдвиг))
         End If
         ДокрутитьДоКурсора()
         ОбновитьНомера(False)

@@ -29,7 +29,12 @@ Public Module МодульЭкспортаExcel
                 For ном = 0 To строки.Count - 1
                     Dim колонки = КолонкиСтроки(строки(ном))
                     For кол = 0 To колонки.Count - 1
-                        лист.Cell(ном + 1, кол + 1).Value = колонки(кол)
+                        ' Суммы, как их пишет Сервер (15000.00, -72000.00), — числом, чтобы Excel их складывал.
+                        If Regex.IsMatch(колонки(кол), "^-?\d+\.\d+$") Then
+                            лист.Cell(ном + 1, кол + 1).Value = Double.Parse(колонки(кол), Globalization.CultureInfo.InvariantCulture)
+                        Else
+                            лист.Cell(ном + 1, кол + 1).Value = колонки(кол)
+                        End If
                     Next
                 Next
                 лист.Columns().AdjustToContents()

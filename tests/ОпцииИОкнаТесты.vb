@@ -108,8 +108,14 @@ Public Class ОпцииИОкнаТесты
         Dim файлДо = File.ReadAllText(ФайлНастроек.Путь)
         Настройки.Default.ШрифтОтчФормы = New Font("DejaVu Sans", 14)
         Настройки.Default.ЦветСинтаксиса = Color.Blue
+        Настройки.Default.ШрифтЖурнала = New Font("DejaVu Sans", 14)
         Dim отчёт = ОткрытьОтчёт("R ШРИФТ")
         Try
+            ' Ячейки журнала (их шрифт под Mono — из стилей ячеек сетки) — шрифтом журнала.
+            _с.На(Sub() _с.Главное.ОперацииToolStripMenuItem.PerformClick())
+            Dim журнал = _с.Окно(Of ЖурОпераций)(Function(ж) ж.ГлавПанельЖурналаОпераций.Controls.OfType(Of DataGridView)().Any(Function(с) с.RowCount > 0))
+            Dim ячейка = Function() _с.На(Function() журнал.ГлавПанельЖурналаОпераций.Controls.OfType(Of DataGridView)().Single().Rows(0).Cells(0).InheritedStyle.Font)
+            Assert.Equal({"DejaVu Sans", "14"}, {ячейка().Name, ячейка().Size.ToString()})
             _с.Главное.BeginInvoke(New MethodInvoker(Sub() Опция("Оформление…").PerformClick()))
             Dim окно = _с.Окно(Of Form)(Function(ф) ф.Text = "Оформление")
             _с.На(Sub()
@@ -124,6 +130,7 @@ Public Class ОпцииИОкнаТесты
             Assert.Equal(моно & ", 8pt", файл("ШрифтЖурнала"))
             Assert.Equal(Color.FromArgb(255, 0, 0).ToArgb(), Настройки.Default.ЦветСинтаксиса.ToArgb())
             Assert.Equal(моно, _с.На(Function() Вложенные(Of ListBox)(отчёт).First().Font.Name))
+            Assert.Equal({моно, "8"}, {ячейка().Name, ячейка().Size.ToString()})
         Finally
             ВернутьНастройки(файлДо)
         End Try
@@ -192,18 +199,25 @@ Public Class ОпцииИОкнаТесты
     End Sub
 
     <Fact>
-    Public Sub ЗабытьИсториюПолейСтираетВведённоеПослеСогласия()
+    Public Sub ЗабытьИсториюПолейСтираетВведённоеИНедавниеКомандыПослеСогласия()
         Dim файлДо = File.ReadAllText(ФайлНастроек.Путь)
         Try
             ПоляВвода.ЗапомнитьЗначение("Счёт", "5001")
             Assert.Equal({"5001"}, ПоляВвода.ПрочитатьИсторию("Счёт"))
+            ' Строка запроса предлагает недавние команды; они в меню «Избранное».
+            ИзбранноеКоманд.ЗапомнитьНедавнюю("R ТЕСТ")
+            _с.На(Sub() _с.Главное.ПерестроитьМенюИзбранного())
             _с.Главное.BeginInvoke(New MethodInvoker(Sub() Опция("Забыть историю полей…").PerformClick()))
             Dim вопрос = _с.Окно(Of Form)(Function(ф) ф.GetType().Name = "MessageBoxForm")
             _с.На(Sub() вопрос.DialogResult = DialogResult.Yes)
             Сеанс.Ждать(Function() _с.На(Function() вопрос.IsDisposed OrElse Not вопрос.Visible))
             Assert.Empty(ПоляВвода.ПрочитатьИсторию("Счёт"))
+            Assert.Empty(ИзбранноеКоманд.ПрочитатьНедавние())
+            Dim недавние = Пункт(_с.На(Function() _с.Главное.ГлавноеМеню.Items.OfType(Of ToolStripMenuItem)().First(Function(п) п.Text = "Избранное")), "Недавние (Список Запросов)")
+            Assert.Equal({"(пока пусто)"}, _с.На(Function() недавние.DropDownItems.Cast(Of ToolStripItem)().Select(Function(п) п.Text).ToArray()))
         Finally
             ВернутьНастройки(файлДо)
+            _с.На(Sub() _с.Главное.ПерестроитьМенюИзбранного())
         End Try
     End Sub
 
@@ -229,7 +243,7 @@ Public Class ОпцииИОкнаТесты
     End Sub
 
     <Fact>
-    Public Sub РаскладкаОкон_СписокОкнаАктивируетАНовыеРазворачиваются()
+    Public Sub РаскладкаОкон_СписокОкнаАктивируетАНовыеВстаютВРаскладку()
         Dim главное = _с.Главное
         Dim режимы = {главное.МнуВоВесьЭкранToolStripMenuItem, главное.MnuCascadeToolStripMenuItem, главное.MnuTileVToolStripMenuItem, главное.MnuTileHToolStripMenuItem}
         Dim прежний = _с.На(Function() режимы.First(Function(п) п.Checked))
@@ -252,6 +266,9 @@ Public Class ОпцииИОкнаТесты
             Assert.True(_с.На(Function() а.Top = б.Top AndAlso а.Left <> б.Left))
             _с.На(Sub() главное.MnuTileHToolStripMenuItem.PerformClick())
             Assert.True(_с.На(Function() а.Left = б.Left AndAlso а.Top <> б.Top))
+            ' Окно, открытое потом, встаёт в ту же раскладку.
+            Dim в = ОткрытьОтчёт("R ОКНО3")
+            Сеанс.Ждать(Function() _с.На(Function() в.Left = а.Left AndAlso в.Height = а.Height AndAlso {а.Top, б.Top, в.Top}.Distinct().Count() = 3), 5)
             _с.На(Sub() главное.МнуВоВесьЭкранToolStripMenuItem.PerformClick())
             Сеанс.Ждать(Function() _с.На(Function() главное.ActiveMdiChild.WindowState = FormWindowState.Maximized), 5)
 
@@ -260,7 +277,7 @@ Public Class ОпцииИОкнаТесты
                                    главное.windowMenu.ShowDropDown()
                                    Return главное.windowMenu.DropDownItems.OfType(Of ПунктОкна)().ToArray()
                                End Function)
-            Assert.Equal(2, пункты.Length)
+            Assert.Equal(3, пункты.Length)
             Dim пунктА = _с.На(Function() пункты.Single(Function(п) п.Text.EndsWith(" " & а.Text)))
             _с.На(Sub()
                       пунктА.PerformClick()

@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Reflection
 Imports ClosedXML.Excel
 
-''' <summary>Экспорт отчёта в Excel, блокировка при бездействии и проверка клавиш Shift+F в «Аргументах и фильтрах».</summary>
+''' <summary>Экспорт отчёта в Excel, блокировка при бездействии и «Аргументы и фильтры»: проверка клавиш Shift+F и запись новой формы.</summary>
 <Collection("Программа")>
 Public Class ПробелыТесты
     Private ReadOnly _сеанс As Сеанс
@@ -21,7 +21,7 @@ Public Class ПробелыТесты
         Dim путь = Path.Combine(ФайлНастроек.РабочийКаталог, "ТЕСТ_" & Сеанс.Логин & ".xlsx")
         File.Delete(путь)
         Dim ответ As New List(Of String) From {"R ТЕСТ;", " Счёт│Название     │  Сумма",
-                                               "│10│Касса банка  │ 100.00│", "│51│             │  20.00│", "Итого      120.00"}
+                                               "│10│Касса банка  │ 100.00│", "│51│             │ -20.00│", "Итого      80.00"}
         _сеанс.На(Sub()
                       Dim отчёт As New ОтчФорма With {.ЗапросДляОтчФормы = "R ТЕСТ", .ГотовыйОтвет = ответ, .MdiParent = _сеанс.Главное}
                       отчёт.Show()
@@ -38,7 +38,9 @@ Public Class ПробелыТесты
             Using книга As New XLWorkbook(путь)
                 Dim лист = книга.Worksheet(1)
                 Dim строки = Enumerable.Range(1, 4).Select(Function(н) String.Join("|", Enumerable.Range(1, 3).Select(Function(к) лист.Cell(н, к).GetString()))).ToArray()
-                Assert.Equal({"Счёт|Название|Сумма", "10|Касса банка|100.00", "51||20.00", "Итого|120.00|"}, строки)
+                Assert.Equal({"Счёт|Название|Сумма", "10|Касса банка|100", "51||-20", "Итого|80|"}, строки)
+                ' Суммы — числа, которые Excel складывает; код счёта остаётся текстом.
+                Assert.Equal({XLDataType.Number, XLDataType.Text}, {лист.Cell(3, 3).DataType, лист.Cell(3, 1).DataType})
             End Using
         Finally
             File.Delete(путь)
@@ -80,7 +82,7 @@ Public Class ПробелыТесты
     End Sub
 
     <Fact>
-    Public Sub АргументыИФильтрыСообщаютОПовтореShiftF()
+    Public Sub АргументыИФильтрыСообщаютОПовтореShiftFИСохраняютНовуюФорму()
         Dim прежние = Настройки.Default.АргументыФильтры
         ' У формы REP1 аргумент и фильтр на одной клавише Shift+F3.
         Настройки.Default.АргументыФильтры = Сеанс.Логин & vbTab & "REP1" & vbTab & "А" & vbTab & "0" & vbTab & "3" & vbTab & "Касса" & vbTab & "50" & vbTab & vbTab & "0" & vbLf &
@@ -92,6 +94,27 @@ Public Class ПробелыТесты
             Dim текст = _сеанс.Сообщение(Sub() CType(диалог.AcceptButton, Button).PerformClick())
             Assert.Equal("Форма ""REP1"": Shift+F3 назначен дважды: аргумент «Касса» и фильтр «Банк».", текст)
             _сеанс.На(Sub() If Not диалог.IsDisposed Then диалог.Close())
+
+            ' Снова: фильтр REP1 на Shift+F4, затем во втором слоте новая форма — её имя, аргумент и фильтр; OK.
+            Dim первый = диалог
+            _сеанс.Главное.BeginInvoke(New MethodInvoker(Sub() пункт.PerformClick()))
+            диалог = _сеанс.Окно(Of Form)(Function(ф) ф IsNot первый AndAlso ф.Text = "Аргументы и фильтры")
+            _сеанс.На(Sub()
+                          Dim сетки = диалог.Controls.OfType(Of DataGridView)().ToArray()
+                          сетки(1).CurrentCell = сетки(1).Rows(7).Cells(1)
+                          сетки(1).Rows(0).Cells(0).Value = "4"
+                          диалог.Controls.OfType(Of ListBox)().Single().SelectedIndex = 1
+                          диалог.Controls.OfType(Of TextBox)().Single().Text = "ДЕМО"
+                          сетки(0).CurrentCell = сетки(0).Rows(7).Cells(1)
+                          сетки(0).Rows(0).SetValues("2", "aaa", "bbb")
+                          сетки(1).Rows(0).SetValues("3", "Касса", "5001")
+                      End Sub)
+            ' Без ожидания: забытая правка REP1 открыла бы сообщение о повторе.
+            _сеанс.Главное.BeginInvoke(New MethodInvoker(Sub() CType(диалог.AcceptButton, Button).PerformClick()))
+            Сеанс.Ждать(Function() _сеанс.На(Function() диалог.IsDisposed))
+            Dim строка = Function(форма As String, вид As String, шифт As Integer, название As String, строка1 As String) String.Join(vbTab, {Сеанс.Логин, форма, вид, "0", CStr(шифт), название, строка1, "", "0"}) & vbLf
+            Assert.Equal(строка("REP1", "А", 3, "Касса", "50") & строка("REP1", "Ф", 4, "Банк", "51") &
+                         строка("ДЕМО", "А", 2, "aaa", "bbb") & строка("ДЕМО", "Ф", 3, "Касса", "5001"), Настройки.Default.АргументыФильтры)
         Finally
             Настройки.Default.АргументыФильтры = прежние
             Настройки.Default.Save()

@@ -28,12 +28,19 @@ Public Class РедакторОбновлениеПечатьТесты
             Assert.False(ЕстьСообщение())
             Dim текст = _сеанс.На(Function() редактор.Controls.OfType(Of RichTextBox)().Single())
             ' Раскраска может закончиться после показа окна: ключевое слово окрашено иначе, чем имя.
-            Сеанс.Ждать(Function() _сеанс.На(Function()
-                                                 текст.Select(текст.Text.IndexOf("PRINT"), 1)
-                                                 Dim цветСлова = текст.SelectionColor
-                                                 текст.Select(текст.Text.IndexOf("TEST"), 1)
-                                                 Return текст.SelectionColor <> цветСлова
-                                             End Function), 10)
+            Dim раскрашен = Function() _сеанс.На(Function()
+                                                     текст.Select(текст.Text.IndexOf("PRINT"), 1)
+                                                     Dim цветСлова = текст.SelectionColor
+                                                     текст.Select(текст.Text.IndexOf("TEST"), 1)
+                                                     Return текст.SelectionColor <> цветСлова
+                                                 End Function)
+            Сеанс.Ждать(раскрашен, 10)
+            ' Другое окно, затем снова редактор: активированное окно главное оформляет заново, раскраска остаётся.
+            _сеанс.На(Sub() Call New ОтчФорма With {.ЗапросДляОтчФормы = "R ТЕСТ", .ГотовыйОтвет = New List(Of String) From {"R ТЕСТ;", "строка"}, .MdiParent = _сеанс.Главное}.Show())
+            Сеанс.Ждать(Function() _сеанс.На(Function() TypeOf _сеанс.Главное.ActiveMdiChild Is ОтчФорма))
+            _сеанс.На(Sub() редактор.Activate())
+            Сеанс.Ждать(Function() _сеанс.На(Function() _сеанс.Главное.ActiveMdiChild Is редактор))
+            Assert.True(раскрашен())
             _сеанс.На(Sub()
                           Assert.Equal({"FORM TEST", "  PRINT ""Привет""", "END FORM", ""}, текст.Lines)
                           ' Номера строк нарисованы на полосе слева: на ней не один цвет фона.
