@@ -96,7 +96,7 @@ Partial Public Class Main
         If дерево IsNot Nothing Then дерево.ПрименитьТему()
 
         Dim редактор = TryCast(окно, РедакторСкриптов)
-        If редактор IsNot Nothing Then редактор.ПрименитьТему(False)
+        If редактор IsNot Nothing Then редактор.ПрименитьТему(редактор.ТёмнаяТема)
 
         Dim помощь = TryCast(окно, ПомощьОкно)
         If помощь IsNot Nothing Then помощь.ПрименитьТему()

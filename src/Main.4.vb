@@ -534,7 +534,14 @@ Partial Public Class Main
             End If
         End If
 
-        документ.DefaultPageSettings.Landscape = _печатьАльбомная
+        ' Mono also hands Landscape on to CUPS, which turns the pages after the first once more, so
+        ' there a landscape page is the paper with its sides swapped.
+        If _печатьАльбомная AndAlso Type.GetType("Mono.Runtime") IsNot Nothing Then
+            Dim Бумага = документ.DefaultPageSettings.PaperSize
+            документ.DefaultPageSettings.PaperSize = New PaperSize(Бумага.PaperName, Бумага.Height, Бумага.Width)
+        Else
+            документ.DefaultPageSettings.Landscape = _печатьАльбомная
+        End If
     End Sub
 
     ''' <summary>Длина самой длинной строки с учётом страниц (\f). Концевые пробелы

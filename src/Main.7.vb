@@ -115,14 +115,6 @@ Partial Public Class Main
         форма.AcceptButton = кнОК
         форма.CancelButton = кнОтм
 
-        AddHandler кнОК.Click, Sub(s, ev_)
-                                    ' Setting DialogResult to None cancels the close, so the
-                                    ' dialog stays open.
-                                    If НайтиКонфликтыShiftФ(записи, формы) IsNot Nothing Then
-                                        форма.DialogResult = System.Windows.Forms.DialogResult.None
-                                    End If
-                                End Sub
-
         Dim ЗаполнитьСетки As Action(Of Integer) =
         Sub(индФормы)
             ' Commits any cell still being edited before its value is overwritten. A form with no
@@ -179,6 +171,17 @@ Partial Public Class Main
         End Sub
 
         ЗаполнитьСетки(0)
+
+        AddHandler форма.FormClosing, Sub(s, ev_)
+                                         ' OK checks what the grids show now. Cancelling the close keeps the dialog
+                                         ' open with the edits (under Mono, DialogResult None set in the OK button's
+                                         ' Click comes after the close).
+                                         If форма.DialogResult <> System.Windows.Forms.DialogResult.OK Then Return
+                                         СохранитьЗаписиФормы(текИндФормы)
+                                         If НайтиКонфликтыShiftФ(записи, формы) IsNot Nothing Then
+                                             ev_.Cancel = True
+                                         End If
+                                     End Sub
 
         ' The typed name is the name of the selected slot and of its list item.
         AddHandler txtИмяФормы.TextChanged, Sub(s, ev_)

@@ -336,6 +336,8 @@ Public Class ЖурОпераций
             ' Mono takes the cell font from the cell styles, not from the grid's Font.
             _журналОперацийDataGridView.DefaultCellStyle.Font = My.Settings.ШрифтЖурнала
             _журналОперацийDataGridView.ColumnHeadersDefaultCellStyle.Font = My.Settings.ШрифтЖурнала
+            ' The widths were measured in the old font.
+            НастроитьКолонкиЖурнала()
         End If
         МодульФункций.ПодогнатьПанельПоиска(ПанельПоиска)
     End Sub

@@ -117,6 +117,8 @@ Public Class ОпцииИОкнаТесты
             Dim журнал = _с.Окно(Of ЖурОпераций)(Function(ж) ж.ГлавПанельЖурналаОпераций.Controls.OfType(Of DataGridView)().Any(Function(с) с.RowCount > 0))
             Dim ячейка = Function() _с.На(Function() журнал.ГлавПанельЖурналаОпераций.Controls.OfType(Of DataGridView)().Single().Rows(0).Cells(0).InheritedStyle.Font)
             Assert.Equal({"DejaVu Sans", "14"}, {ячейка().Name, ячейка().Size.ToString()})
+            Dim ширинаСуммы = Function() _с.На(Function() журнал.ГлавПанельЖурналаОпераций.Controls.OfType(Of DataGridView)().Single().Columns(3).Width)
+            Dim ширинаПри14 = ширинаСуммы()
             _с.Главное.BeginInvoke(New MethodInvoker(Sub() Опция("Оформление…").PerformClick()))
             Dim окно = _с.Окно(Of Form)(Function(ф) ф.Text = "Оформление")
             _с.На(Sub()
@@ -132,6 +134,8 @@ Public Class ОпцииИОкнаТесты
             Assert.Equal(Color.FromArgb(255, 0, 0).ToArgb(), Настройки.Default.ЦветСинтаксиса.ToArgb())
             Assert.Equal(моно, _с.На(Function() Вложенные(Of ListBox)(отчёт).First().Font.Name))
             Assert.Equal({моно, "8"}, {ячейка().Name, ячейка().Size.ToString()})
+            ' Колонки подогнаны под новый шрифт, как при перечитывании журнала.
+            Assert.True(ширинаСуммы() < ширинаПри14)
         Finally
             ВернутьНастройки(файлДо)
         End Try

@@ -107,9 +107,15 @@ Public Class ПробелыТесты
                           диалог.Controls.OfType(Of TextBox)().Single().Text = "ДЕМО"
                           сетки(0).CurrentCell = сетки(0).Rows(7).Cells(1)
                           сетки(0).Rows(0).SetValues("2", "aaa", "bbb")
-                          сетки(1).Rows(0).SetValues("3", "Касса", "5001")
+                          сетки(1).Rows(0).SetValues("2", "Касса", "5001")
                       End Sub)
-            ' Без ожидания: забытая правка REP1 открыла бы сообщение о повторе.
+            ' Фильтр ДЕМО на клавише аргумента: OK сообщает о повторе в сетках, диалог остаётся с правками, фильтр — на Shift+F3.
+            Assert.Equal("Форма ""ДЕМО"": Shift+F2 назначен дважды: аргумент «aaa» и фильтр «Касса».", _сеанс.Сообщение(Sub() CType(диалог.AcceptButton, Button).PerformClick()))
+            _сеанс.На(Sub()
+                          Assert.True(диалог.Visible)
+                          диалог.Controls.OfType(Of DataGridView)().ToArray()(1).Rows(0).Cells(0).Value = "3"
+                      End Sub)
+            ' Без ожидания: забытая правка REP1 или прежний повтор открыли бы сообщение.
             _сеанс.Главное.BeginInvoke(New MethodInvoker(Sub() CType(диалог.AcceptButton, Button).PerformClick()))
             Сеанс.Ждать(Function() _сеанс.На(Function() диалог.IsDisposed))
             Dim строка = Function(форма As String, вид As String, шифт As Integer, название As String, строка1 As String) String.Join(vbTab, {Сеанс.Логин, форма, вид, "0", CStr(шифт), название, строка1, "", "0"}) & vbLf

@@ -23,6 +23,7 @@ Public Class РедакторОбновлениеПечатьТесты
     Public Sub РедакторОткрываетСкриптНумеруетИКраситСтроки()
         Dim путь = Path.Combine(Path.GetTempPath(), "скрипт-" & Guid.NewGuid().ToString("N") & ".rpt")
         File.WriteAllLines(путь, {"FORM TEST", "  PRINT ""Привет""", "END FORM"}, Encoding.GetEncoding(866))
+        Dim тёмная = Настройки.Default.ТёмнаяТемаРедактора
         Try
             ' Как «Редактор → Открыть файл…» после выбора файла; сбой чтения показал бы окно сообщения.
             _сеанс.Главное.BeginInvoke(Sub() _сеанс.Главное.ОткрытьФайлВРедакторе(путь))
@@ -37,12 +38,15 @@ Public Class РедакторОбновлениеПечатьТесты
                                                      Return текст.SelectionColor <> цветСлова
                                                  End Function)
             Сеанс.Ждать(раскрашен, 10)
-            ' Другое окно, затем снова редактор: активированное окно главное оформляет заново, раскраска остаётся.
+            ' Кнопка «Тема» редактора меняет его тему.
+            _сеанс.На(Sub() редактор.Controls.OfType(Of ToolStrip)().SelectMany(Function(п) п.Items.Cast(Of ToolStripItem)()).First(Function(к) к.Text = "Тема").PerformClick())
+            ' Другое окно, затем снова редактор: активированное окно главное оформляет заново, раскраска и тема редактора остаются.
             _сеанс.На(Sub() Call New ОтчФорма With {.ЗапросДляОтчФормы = "R ТЕСТ", .ГотовыйОтвет = New List(Of String) From {"R ТЕСТ;", "строка"}, .MdiParent = _сеанс.Главное}.Show())
             Сеанс.Ждать(Function() _сеанс.На(Function() TypeOf _сеанс.Главное.ActiveMdiChild Is ОтчФорма))
             _сеанс.На(Sub() редактор.Activate())
             Сеанс.Ждать(Function() _сеанс.На(Function() _сеанс.Главное.ActiveMdiChild Is редактор))
             Assert.True(раскрашен())
+            Assert.Equal({Not тёмная, Not тёмная}, {_сеанс.На(Function() редактор.ТёмнаяТема), Настройки.Default.ТёмнаяТемаРедактора})
             _сеанс.На(Sub()
                           Assert.Equal({"FORM TEST", "  PRINT ""Привет""", "END FORM", ""}, текст.Lines)
                           ' Номера строк нарисованы на полосе слева: на ней не один цвет фона.
@@ -57,6 +61,8 @@ Public Class РедакторОбновлениеПечатьТесты
                       End Sub)
         Finally
             File.Delete(путь)
+            Настройки.Default.ТёмнаяТемаРедактора = тёмная
+            Настройки.Default.Save()
         End Try
     End Sub
 
@@ -108,12 +114,12 @@ Public Class РедакторОбновлениеПечатьТесты
     <Fact>
     Public Sub ПечатьОтчётаУходитВОчередьPDF()
         Dim начало = Date.Now.AddSeconds(-2)
-        ' Отчёт длиннее листа. Первая строка не влезает в книжный лист, и подбор по ширине кладёт его альбомом.
+        ' Отчёт длиннее листа, и ни одна строка не влезает в книжный: подбор по ширине кладёт его альбомом.
         Dim подбор = Настройки.Default.ПечатьАвтоПодбор
         Настройки.Default.ПечатьАвтоПодбор = True
         Dim метка = "P" & Guid.NewGuid().ToString("N").Substring(0, 8)
-        Dim ответ As New List(Of String) From {"R ТЕСТ;", метка & "-000 " & New String("="c, 62) & " " & метка & "-END"}
-        ответ.AddRange(Enumerable.Range(1, 100).Select(Function(н) метка & "-" & н.ToString("000") & " строка отчёта"))
+        Dim ответ As New List(Of String) From {"R ТЕСТ;"}
+        ответ.AddRange(Enumerable.Range(0, 101).Select(Function(н) метка & "-" & н.ToString("000") & " " & New String("="c, 62) & " " & метка & "-END"))
         _сеанс.На(Sub()
                       Dim отчёт As New ОтчФорма With {.ЗапросДляОтчФормы = "R ТЕСТ", .ГотовыйОтвет = ответ, .MdiParent = _сеанс.Главное}
                       отчёт.Show()
@@ -131,15 +137,18 @@ Public Class РедакторОбновлениеПечатьТесты
         Finally
             Настройки.Default.ПечатьАвтоПодбор = подбор
         End Try
-        ' Напечатана каждая строка, длинная — целиком.
+        ' Напечатана каждая строка, целиком.
         For н = 0 To 100
             Assert.Contains(">" & метка & "-" & н.ToString("000") & "<", слова)
         Next
-        Assert.Contains(">" & метка & "-END<", слова)
-        ' Ни одно слово не выходит за поля листа (в пунктах; 3 пт допуска на очертания букв).
+        Assert.Equal(101, Regex.Matches(слова, ">" & метка & "-END<").Count)
+        ' Каждый лист альбомный, и ни одно слово не выходит за его поля (в пунктах; 3 пт допуска на очертания букв).
         Dim число = Function(т As String) Double.Parse(т, CultureInfo.InvariantCulture)
         Dim поля As Настройки = Настройки.Default
-        For Each лист As Match In Regex.Matches(слова, "<page width=""([\d.]+)"" height=""([\d.]+)"">(.*?)</page>", RegexOptions.Singleline)
+        Dim листы = Regex.Matches(слова, "<page width=""([\d.]+)"" height=""([\d.]+)"">(.*?)</page>", RegexOptions.Singleline)
+        Assert.True(листы.Count > 1)
+        For Each лист As Match In листы
+            Assert.True(число(лист.Groups(1).Value) > число(лист.Groups(2).Value), лист.Groups(1).Value & " x " & лист.Groups(2).Value)
             For Each слово As Match In Regex.Matches(лист.Groups(3).Value, "xMin=""([\d.]+)"" yMin=""([\d.]+)"" xMax=""([\d.]+)"" yMax=""([\d.]+)"">([^<]*)<")
                 Dim г = Function(к As Integer) число(слово.Groups(к).Value)
                 Assert.True(г(1) > поля.ПечатьПолеЛево * 0.72 - 3 AndAlso г(2) > поля.ПечатьПолеВерх * 0.72 - 3 AndAlso
