@@ -93,7 +93,7 @@ Public Class РедакторОбновлениеПечатьТесты
     End Sub
 
     ' PDF из очереди «PDF» (cups-pdf пишет в ~/PDF), дописанный после начала и с меткой в тексте: слова с рамками
-    ' (pdftotext -bbox) и сведения о первой странице (pdfinfo). Метка отличает его от PDF других.
+    ' (pdftotext -bbox) и сведения о первой странице (pdfinfo). Метка отличает его от PDF других; она заглавными буквами, так как «ff» pdftotext читает лигатурой.
     Private Shared Function НапечатанныйPDF(метка As String, начало As Date) As String()
         Dim папка = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), "PDF")
         Dim найден As String() = Nothing
@@ -118,7 +118,7 @@ Public Class РедакторОбновлениеПечатьТесты
         ' Отчёт длиннее листа, и ни одна строка не влезает в книжный: подбор по ширине кладёт его альбомом.
         Dim подбор = Настройки.Default.ПечатьАвтоПодбор
         Настройки.Default.ПечатьАвтоПодбор = True
-        Dim метка = "P" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim метка = "P" & Guid.NewGuid().ToString("N").Substring(0, 8).ToUpperInvariant()
         Dim ответ As New List(Of String) From {"R ТЕСТ;"}
         ответ.AddRange(Enumerable.Range(0, 101).Select(Function(н) метка & "-" & н.ToString("000") & " " & New String("="c, 62) & " " & метка & "-END"))
         _сеанс.На(Sub()
@@ -162,7 +162,7 @@ Public Class РедакторОбновлениеПечатьТесты
     <Fact>
     Public Sub ПечатьСПараметрамиСохраняетИхАПросмотрПоказываетСтраницы()
         Dim начало = Date.Now.AddSeconds(-2)
-        Dim метка = "P" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim метка = "P" & Guid.NewGuid().ToString("N").Substring(0, 8).ToUpperInvariant()
         Dim копий = Настройки.Default.ПечатьКопий, альбомная = Настройки.Default.ПечатьАльбомная, подбор = Настройки.Default.ПечатьАвтоПодбор
         Dim ответ As New List(Of String) From {"R ТЕСТ;", " Счёт│Сумма", "│10│ 100.00│ " & метка}
         _сеанс.На(Sub() Call New ОтчФорма With {.ЗапросДляОтчФормы = "R ТЕСТ", .ГотовыйОтвет = ответ, .MdiParent = _сеанс.Главное}.Show())
