@@ -42,8 +42,13 @@ Public Class РедакторОбновлениеПечатьТесты
             _сеанс.На(Sub() редактор.Controls.OfType(Of ToolStrip)().SelectMany(Function(п) п.Items.Cast(Of ToolStripItem)()).First(Function(к) к.Text = "Тема").PerformClick())
             ' Другое окно, затем снова редактор: активированное окно главное оформляет заново, раскраска и тема редактора остаются.
             _сеанс.На(Sub() Call New ОтчФорма With {.ЗапросДляОтчФормы = "R ТЕСТ", .ГотовыйОтвет = New List(Of String) From {"R ТЕСТ;", "строка"}, .MdiParent = _сеанс.Главное}.Show())
-            ' Окно отчёта уже развёрнуто программой: иначе его разворот позже отнял бы место у редактора.
-            Сеанс.Ждать(Function() _сеанс.На(Function() TypeOf _сеанс.Главное.ActiveMdiChild Is ОтчФорма AndAlso _сеанс.Главное.ActiveMdiChild.WindowState = FormWindowState.Maximized))
+            Сеанс.Ждать(Function() _сеанс.На(Function() TypeOf _сеанс.Главное.ActiveMdiChild Is ОтчФорма))
+            ' Новое окно программа разворачивает, когда очередь сообщений пуста (Application.Idle); позже это отняло бы место у редактора.
+            Dim простой = False
+            Dim приПростое As EventHandler = Sub(о, а) простой = True
+            _сеанс.На(Sub() AddHandler Application.Idle, приПростое)
+            Сеанс.Ждать(Function() простой)
+            _сеанс.На(Sub() RemoveHandler Application.Idle, приПростое)
             _сеанс.На(Sub() редактор.Activate())
             Сеанс.Ждать(Function() _сеанс.На(Function() _сеанс.Главное.ActiveMdiChild Is редактор))
             Assert.True(раскрашен())
