@@ -42,15 +42,20 @@ Public Class РедакторОбновлениеПечатьТесты
             _сеанс.На(Sub() редактор.Controls.OfType(Of ToolStrip)().SelectMany(Function(п) п.Items.Cast(Of ToolStripItem)()).First(Function(к) к.Text = "Тема").PerformClick())
             ' Другое окно, затем снова редактор: активированное окно главное оформляет заново, раскраска и тема редактора остаются.
             _сеанс.На(Sub() Call New ОтчФорма With {.ЗапросДляОтчФормы = "R ТЕСТ", .ГотовыйОтвет = New List(Of String) From {"R ТЕСТ;", "строка"}, .MdiParent = _сеанс.Главное}.Show())
+            ' Программа доделывает окна, когда очередь сообщений пуста (Application.Idle): новое разворачивает
+            ' (позже это отняло бы место у редактора), активированное оформляет.
+            Dim дождатьсяПростоя = Sub()
+                                       Dim простой = False
+                                       Dim приПростое As EventHandler = Sub(о, а) простой = True
+                                       _сеанс.На(Sub() AddHandler Application.Idle, приПростое)
+                                       Сеанс.Ждать(Function() простой)
+                                       _сеанс.На(Sub() RemoveHandler Application.Idle, приПростое)
+                                   End Sub
             Сеанс.Ждать(Function() _сеанс.На(Function() TypeOf _сеанс.Главное.ActiveMdiChild Is ОтчФорма))
-            ' Новое окно программа разворачивает, когда очередь сообщений пуста (Application.Idle); позже это отняло бы место у редактора.
-            Dim простой = False
-            Dim приПростое As EventHandler = Sub(о, а) простой = True
-            _сеанс.На(Sub() AddHandler Application.Idle, приПростое)
-            Сеанс.Ждать(Function() простой)
-            _сеанс.На(Sub() RemoveHandler Application.Idle, приПростое)
+            дождатьсяПростоя()
             _сеанс.На(Sub() редактор.Activate())
             Сеанс.Ждать(Function() _сеанс.На(Function() _сеанс.Главное.ActiveMdiChild Is редактор))
+            дождатьсяПростоя()
             Assert.True(раскрашен())
             Assert.Equal({Not тёмная, Not тёмная}, {_сеанс.На(Function() редактор.ТёмнаяТема), Настройки.Default.ТёмнаяТемаРедактора})
             _сеанс.На(Sub()
