@@ -42,7 +42,7 @@ Public Class РедакторОбновлениеПечатьТесты
             _сеанс.На(Sub() редактор.Controls.OfType(Of ToolStrip)().SelectMany(Function(п) п.Items.Cast(Of ToolStripItem)()).First(Function(к) к.Text = "Тема").PerformClick())
             ' Другое окно, затем снова редактор: активированное окно главное оформляет заново, раскраска и тема редактора остаются.
             _сеанс.На(Sub() Call New ОтчФорма With {.ЗапросДляОтчФормы = "R ТЕСТ", .ГотовыйОтвет = New List(Of String) From {"R ТЕСТ;", "строка"}, .MdiParent = _сеанс.Главное}.Show())
-            ' Программа доделывает окна, когда очередь сообщений пуста (Application.Idle): новое разворачивает
+            ' Программа доделывает окна, когда очередь сообщений пуста (Application.Idle): новое разворачивает, пока не увидит развёрнутым
             ' (позже это отняло бы место у редактора), активированное оформляет.
             Dim дождатьсяПростоя = Sub()
                                        Dim простой = False
@@ -51,7 +51,7 @@ Public Class РедакторОбновлениеПечатьТесты
                                        Сеанс.Ждать(Function() простой)
                                        _сеанс.На(Sub() RemoveHandler Application.Idle, приПростое)
                                    End Sub
-            Сеанс.Ждать(Function() _сеанс.На(Function() TypeOf _сеанс.Главное.ActiveMdiChild Is ОтчФорма))
+            Сеанс.Ждать(Function() _сеанс.На(Function() TypeOf _сеанс.Главное.ActiveMdiChild Is ОтчФорма AndAlso _сеанс.Главное.ActiveMdiChild.WindowState = FormWindowState.Maximized))
             дождатьсяПростоя()
             _сеанс.На(Sub() редактор.Activate())
             Сеанс.Ждать(Function() _сеанс.На(Function() _сеанс.Главное.ActiveMdiChild Is редактор))
