@@ -198,50 +198,10 @@ Partial Public Class Main
                                                       If лбФормы.SelectedIndex >= 0 Then СохранитьЗаписиФормы(текИндФормы) : ЗаполнитьСетки(лбФормы.SelectedIndex) : текИндФормы = лбФормы.SelectedIndex
                                                  End Sub
 
-        Dim нашёлКонфликт As Boolean : Dim сообщ As String
-        ' The same form instance is shown again after a conflict, so the grids keep the user's
-        ' edits.
-        Do
-            Масштаб.ПрименитьКОкну(форма)
-            ' Cancel returns before anything is saved.
-            If форма.ShowDialog(Me) <> System.Windows.Forms.DialogResult.OK Then форма.Dispose() : Return
-            СохранитьЗаписиФормы(текИндФормы)
-            нашёлКонфликт = False : сообщ = ""
-            ' Arguments and filters of one form share a single used-key list, so argument Shift 3
-            ' plus filter Shift 3 is a conflict. The list restarts for each form, so two forms may
-            ' reuse a key. Only the first conflict found is reported.
-            For ф8 = 0 To 7
-                Dim имяФ As String = If(формы(ф8), "").Trim()
-                ' The name is only trimmed here, and it must match the dictionary key exactly.
-                If имяФ = "" OrElse Not записи.ContainsKey(имяФ) Then Continue For
-                Dim k = записи(имяФ) : Dim использованныеShift As New List(Of Integer)()
-                For а = 0 To 7
-                    Dim arg = k.Item1(а)
-                    If arg.Shift > 0 Then
-                        If использованныеShift.Contains(arg.Shift) Then
-                            нашёлКонфликт = True
-                            сообщ = "Форма """ & имяФ & """: Shift+F" & CStr(arg.Shift) & " назначен нескольким аргументам."
-                            Exit For
-                        End If
-                        использованныеShift.Add(arg.Shift)
-                    End If
-                Next
-                If нашёлКонфликт Then Exit For
-                For а = 0 To 7
-                    Dim fil = k.Item2(а)
-                    If fil.Shift > 0 Then
-                        If использованныеShift.Contains(fil.Shift) Then
-                            нашёлКонфликт = True
-                            сообщ = "Форма """ & имяФ & """: Shift+F" & CStr(fil.Shift) & " назначен нескольким записям."
-                            Exit For
-                        End If
-                        использованныеShift.Add(fil.Shift)
-                    End If
-                Next
-                If нашёлКонфликт Then Exit For
-            Next
-        Loop While нашёлКонфликт AndAlso MessageBox.Show(сообщ & Environment.NewLine & "«Нет» — вернуться в диалог и исправить.", "Аргументы и фильтры", MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation) = System.Windows.Forms.DialogResult.No
-
+        Масштаб.ПрименитьКОкну(форма)
+        ' Cancel returns before anything is saved. OK closes only without conflicts (FormClosing
+        ' above has stored the grids and checked them).
+        If форма.ShowDialog(Me) <> System.Windows.Forms.DialogResult.OK Then форма.Dispose() : Return
         форма.Dispose()
         АргументыФильтры.СохранитьВсеЗаписи(записи, формы)
 
@@ -258,8 +218,8 @@ Partial Public Class Main
     ''' </summary>
     Private Function НайтиКонфликтыShiftФ(записи As Dictionary(Of String, (АргументыФильтры.ЗаписьАргФ(), АргументыФильтры.ЗаписьАргФ())), формы As String()) As String
         For Each имя In формы
-            ' As in the check after the dialog, the name is only trimmed and each form has its own
-            ' keys, so two forms may use the same Shift+F.
+            ' The name is only trimmed, and it must match the dictionary key exactly. Each form has
+            ' its own keys, so two forms may use the same Shift+F.
             Dim имяФ As String = If(имя, "").Trim()
             If имяФ = "" OrElse Not записи.ContainsKey(имяФ) Then Continue For
             Dim занятые As New Dictionary(Of Integer, String)()
