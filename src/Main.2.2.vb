@@ -56,6 +56,7 @@ Partial Public Class Main
         Dim Р As New Регистрация With {.Text = "Подключение к Серверу"}
         Оформление.ПрименитьКОкну(Р)
         Р.ShowDialog()
+        Р.Dispose()
         ГлобДанные.ОжиданСервера = My.Settings.ОжиданиеОтветаМс
         ' The menu has only two items, 0 "Нет" and 1 "Да", so a saved mode above 1 is set to 1 and
         ' saved back.
