@@ -215,6 +215,7 @@ Partial Public Class Main
         Регистр.Text = "Подключение к Серверу" ' для регистрации (входа) - иначе текст не меняется
         Оформление.ПрименитьКОкну(Регистр) ' до показа - подгонка и позиция считаются верно
         Регистр.ShowDialog() 'отображение формы в модальном режиме
+        Регистр.Dispose()
     End Sub
 
     ''' <summary>Запросы к Серверу - ручные запросы себе или Серверу с занесением их в журнал Сервера.</summary>
@@ -550,7 +551,7 @@ Partial Public Class Main
 
     ''' <summary>
     ''' Up to four read attempts are made back to back, with no pause between them. After the fourth
-    ''' failure the loop stops and the existing contents of строки are used.
+    ''' failure the loop stops and both identifiers are left as they were.
     ''' </summary>
     Private Sub UptiWatcher_Changed(sender As Object, e As FileSystemEventArgs) Handles UptiWatcher.Changed
         Dim строки(1) As String
@@ -566,7 +567,7 @@ Partial Public Class Main
             Exit Do
         Loop
         ' A file with fewer than two lines leaves both identifiers as they were.
-        If строки.Length < 2 Then Exit Sub
+        If к > 3 OrElse строки.Length < 2 Then Exit Sub
 
         ' UPTI1 is taken from the file only while UPTI2 is unchanged. When UPTI2 differs, only
         ' UPTI2 is updated, and a new UPTI1 in the same event is not stored.
@@ -596,7 +597,7 @@ Partial Public Class Main
             End Try
             Exit Do
         Loop
-        If строки.Length < 2 Then Exit Sub
+        If к > 3 OrElse строки.Length < 2 Then Exit Sub
 
         ' On creation both identifiers are replaced at once, with no comparison to the previous
         ' values.
@@ -722,7 +723,13 @@ Partial Public Class Main
         ' not queue another refresh. BeginInvoke lets the activation finish before the refresh
         ' starts.
         _ленивоеОбновлениеИдёт = True
-        Me.BeginInvoke(Sub() ОбновитьФормуАвто(окно))
+        Me.BeginInvoke(Sub()
+                           Try
+                               ОбновитьФормуАвто(окно)
+                           Finally
+                               _ленивоеОбновлениеИдёт = False
+                           End Try
+                       End Sub)
     End Sub
 
     ''' <summary>Устарели ли данные отчётного или журнального дочернего окна</summary>
