@@ -461,13 +461,16 @@ Partial Public Class Main
     End Sub
 
     Private Sub EnterToolStripMenuItem_Click(ByVal sender As Object, ByVal e As EventArgs) Handles ПодключКСерверуГлМеню.Click
-        Dim окно As New Регистрация()
-        окно.Text = "Подключение к Серверу"
-        Оформление.ПрименитьКОкну(окно)
-        окно.ShowDialog()
+        Dim входВыполнен As Boolean
+        Using окно As New Регистрация()
+            окно.Text = "Подключение к Серверу"
+            Оформление.ПрименитьКОкну(окно)
+            окно.ShowDialog()
+            входВыполнен = окно.ВходВыполнен
+        End Using
 
         ' Follow-up work runs only after a successful login.
-        If окно.ВходВыполнен Then ПослеПовторногоВхода()
+        If входВыполнен Then ПослеПовторногоВхода()
     End Sub
 
     ''' <summary>После повторного входа: переводим наблюдение на каталог обмена,
