@@ -55,7 +55,7 @@ Partial Public Class Main
                         _строкиПечати.Insert(_индексПечати, restline)
                     End If
                     ' A form feed always ends the page, even when nothing was drawn on it yet.
-                    e.HasMorePages = True
+                    e.HasMorePages = _индексПечати < _строкиПечати.Count
                     Return
                 ElseIf ffIndex > 0 Then
                     ' перевод страницы в середине строки
@@ -78,7 +78,7 @@ Partial Public Class Main
                         _строкиПечати.Insert(_индексПечати, lineAfterFF)
                     End If
                     ' заканчиваем вывод текущей страницы
-                    e.HasMorePages = True
+                    e.HasMorePages = _индексПечати < _строкиПечати.Count
                     Return
                 Else
                     ' обыкновенная строка

@@ -42,7 +42,7 @@ Partial Public Class Main
                 UptiWatcherЛог = System.IO.File.ReadAllLines(ГлобДанные.КатОбмена & "UPTI")
             Catch tm As Exception
                 ПопыткаЧтенияUPTI += 1
-                If ПопыткаЧтенияUPTI > 3 Then Exit Do
+                If ПопыткаЧтенияUPTI > 3 Then UptiWatcherЛог = Nothing : Exit Do
                 Continue Do
             End Try
             Exit Do
@@ -76,7 +76,7 @@ Partial Public Class Main
                 UptiЛог = System.IO.File.ReadAllLines(ГлобДанные.КатОбмена & "UPTI")
             Catch tm As Exception
                 ПопыткаЧтенияUPTI += 1
-                If ПопыткаЧтенияUPTI > 3 Then Exit Do
+                If ПопыткаЧтенияUPTI > 3 Then UptiЛог = Nothing : Exit Do
                 Continue Do
             End Try
             Exit Do
@@ -390,7 +390,7 @@ Partial Public Class Main
                 If ПозицияЛиста = 0 Then
                     Dim Остаток As String = Строка.Substring(1)
                     If Остаток.Length > 0 Then _строкиПечати.Insert(_индексПечати, Остаток)
-                    e.HasMorePages = True
+                    e.HasMorePages = _индексПечати < _строкиПечати.Count
                     Return
                 End If
 
@@ -402,7 +402,7 @@ Partial Public Class Main
                     If ДоЛиста.Length > ЗнаковНаСтроку Then ДоЛиста = ДоЛиста.Substring(0, ЗнаковНаСтроку)
                     If ДоЛиста.Length > 0 Then e.Graphics.DrawString(ДоЛиста, Шрифт, Brushes.Black, Поля.Left, Верх, Формат)
                     If ПослеЛиста.Length > 0 Then _строкиПечати.Insert(_индексПечати, ПослеЛиста)
-                    e.HasMorePages = True
+                    e.HasMorePages = _индексПечати < _строкиПечати.Count
                     Return
                 End If
 

@@ -131,6 +131,8 @@ Public Class РедакторОбновлениеПечатьТесты
         Dim метка = "P" & Guid.NewGuid().ToString("N").Substring(0, 8).ToUpperInvariant()
         Dim ответ As New List(Of String) From {"R ТЕСТ;"}
         ответ.AddRange(Enumerable.Range(0, 101).Select(Function(н) метка & "-" & н.ToString("000") & " " & New String("="c, 62) & " " & метка & "-END"))
+        ' Последняя строка кончается переводом листа, как в отчётах DOS: пустого листа после неё нет.
+        ответ(101) &= ChrW(12)
         _сеанс.На(Sub()
                       Dim отчёт As New ОтчФорма With {.ЗапросДляОтчФормы = "R ТЕСТ", .ГотовыйОтвет = ответ, .MdiParent = _сеанс.Главное}
                       отчёт.Show()
@@ -160,6 +162,7 @@ Public Class РедакторОбновлениеПечатьТесты
         Assert.True(листы.Count > 1)
         For Each лист As Match In листы
             Assert.True(число(лист.Groups(1).Value) > число(лист.Groups(2).Value), лист.Groups(1).Value & " x " & лист.Groups(2).Value)
+            Assert.Contains(">" & метка & "-", лист.Groups(3).Value)
             For Each слово As Match In Regex.Matches(лист.Groups(3).Value, "xMin=""([\d.]+)"" yMin=""([\d.]+)"" xMax=""([\d.]+)"" yMax=""([\d.]+)"">([^<]*)<")
                 Dim г = Function(к As Integer) число(слово.Groups(к).Value)
                 Assert.True(г(1) > поля.ПечатьПолеЛево * 0.72 - 3 AndAlso г(2) > поля.ПечатьПолеВерх * 0.72 - 3 AndAlso
