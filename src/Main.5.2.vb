@@ -248,11 +248,7 @@ Partial Public Class Main
             диалог.CancelButton = отмена_button
 
             AddHandler ок_button.Click, Sub(о, а)
-                                             Dim p As Point = таблица.PointToClient(Control.MousePosition)
-                                             Dim hit = таблица.HitTest(p.X, p.Y)
-                                             If hit.RowIndex >= 0 AndAlso hit.RowIndex < таблица.Rows.Count AndAlso Not таблица.Rows(hit.RowIndex).IsNewRow Then
-                                                 таблица.Rows.RemoveAt(hit.RowIndex)
-                                             End If
+                                             таблица.EndEdit()
                                          End Sub
 
             If диалог.ShowDialog(Me) <> DialogResult.OK Then Return
