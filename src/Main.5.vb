@@ -56,15 +56,21 @@ Partial Public Class Main
                 .Width = 80, .Height = 24}
             grp.Controls.AddRange(New Control() {chkFit, rbPortrait, rbLandscape, lblFont, _предпросмотрШрифта, btnFont})
 
+            Dim шрифтПредпросмотра As Font = Nothing
             Dim обновитьШрифт As Action = Sub()
                                               Dim f As Font = СоздатьШрифт(_шрифт, _кегль)
                                               _предпросмотрШрифта.Font = f
+                                              If шрифтПредпросмотра IsNot Nothing Then шрифтПредпросмотра.Dispose()
+                                              шрифтПредпросмотра = f
                                               ' The label shows the stored size next to the actual
                                               ' size of the created font, so any difference
                                               ' between the two is visible.
                                               _предпросмотрШрифта.Text = _шрифт & ", " & _кегль & " (" & f.Size.ToString("0.#") & " пт)"
                                           End Sub
             обновитьШрифт()
+            AddHandler _предпросмотрШрифта.Disposed, Sub()
+                                                         If шрифтПредпросмотра IsNot Nothing Then шрифтПредпросмотра.Dispose()
+                                                     End Sub
             AddHandler btnFont.Click, Sub()
                                           Using fd As New FontDialog()
                                               fd.Font = СоздатьШрифт(_шрифт, _кегль)
