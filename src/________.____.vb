@@ -300,7 +300,7 @@ Partial Public Class ОтчФорма
 
     Private Sub _iaComboBoxКнопкаОк_Click(sender As Object, e As EventArgs)
         ReportPanel.Controls.Remove(_iaComboBoxКнопкаОк)   'Очищаем ReportPanel
-        _следЗапросФормы(_iaComboBox.Text)
+        _следЗапросФормы(If(_iaComboBox.Text.Trim = "", " ", _iaComboBox.Text))  'пустой ответ передаётся пробелом
     End Sub
 
     Private Sub _iaComboBoxКнопкаОк_KeyDown(sender As Object, e As KeyEventArgs) Handles _iaComboBox.KeyDown
@@ -493,6 +493,7 @@ Partial Public Class ОтчФорма
     End Sub
     '...Обработка ответов Пользователя на Дозапросы Отчетной Формы
     Private Sub _следЗапросФормы(ответНаВопросФормы As String)
+        Dim прежнийЗапрос As String = ЗапросДляОтчФормы
         '...Разделитель перед ответом Отчетной Формы
         If ЗапросДляОтчФормы.Substring(ЗапросДляОтчФормы.Length - 1, 1) <> "·" Then ЗапросДляОтчФормы += " ·"
         '...Вставка Ответа в строку запроса Отчетной Формы
@@ -508,10 +509,11 @@ Partial Public Class ОтчФорма
             _массивСтрокОтвета = Запрос_Ответ(ЗапросДляОтчФормы, True, КонтекстОперации)
         End If
 
-        ' The answer stays appended to ЗапросДляОтчФормы even when the server does not reply.
+        ' When the server does not reply, ЗапросДляОтчФормы is restored to its value before the answer.
         If _массивСтрокОтвета Is Nothing OrElse _массивСтрокОтвета.Count < 2 Then
             MessageBox.Show($"Нет ответа сервера на дозапрос формы.{Environment.NewLine}{ЗапросДляОтчФормы}",
                             "Отчётная форма", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            ЗапросДляОтчФормы = прежнийЗапрос
             Exit Sub
         End If
         АнализОтвета(_массивСтрокОтвета(0), _массивСтрокОтвета(1))
