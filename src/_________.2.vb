@@ -295,20 +295,27 @@ Public Module ПоляВвода
     End Function
 
     ''' <summary>
-    ''' Reuses the separator and year width of the text already in the field. Only six digits give a
-    ''' two-digit year: "01.02.24" gives yy, "1.2.24" gives yyyy. With empty text the result is
+    ''' Reuses the separator and year width of the text already in the field. Only six digits, not
+    ''' ending in a four-digit group, give a two-digit year: "01.02.24" gives yy, "1.2.24" and
+    ''' "1.2.2024" give yyyy. With empty text the result is
     ''' "dd.MM.yyyy".
     ''' </summary>
     Public Function ФорматДаты(д As Date, образец As String) As String
         Dim о As String = (If(образец, "")).Trim()
         Dim число As Integer = 0
+        Dim последняяГруппа As Integer = 0
         Dim разделитель As String = "."
         For Each сим As Char In о
-            If Char.IsDigit(сим) Then число += 1
+            If Char.IsDigit(сим) Then
+                число += 1
+                последняяГруппа += 1
+            Else
+                последняяГруппа = 0
+            End If
             If сим = "/"c Then разделитель = "/"
             If сим = "-"c Then разделитель = "-"
         Next
-        Dim год As String = If(число = 6, "yy", "yyyy")
+        Dim год As String = If(число = 6 AndAlso последняяГруппа <> 4, "yy", "yyyy")
         ' The backslash makes the separator a literal: 5 March 2024 with "01/02/24" gives
         ' "05/03/24".
         Return д.ToString("dd\" & разделитель & "MM\" & разделитель & год, CultureInfo.InvariantCulture)
