@@ -233,7 +233,7 @@ Public Partial Class ОтчПериод
             ' and MF, and an explicit start day after the new end moves to it. A day equal to the
             ' month length is stored as 0.
             Dim с As Integer = If(месяц < MF, месяц, MF)
-            Dim д As Integer = If(месяц = с AndAlso D < DF, D, DF)
+            Dim д As Integer = If(месяц = с AndAlso D <> 0 AndAlso D < DF, D, DF)
             If D = ПоследнийДень(месяц) Then D = 0
             If д = 1 Then д = 0
             УстановитьПериод(д, с, D, месяц)

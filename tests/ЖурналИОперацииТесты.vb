@@ -362,6 +362,16 @@ Public Class ЖурналИОперацииТесты
                      период.БыстроМесяцButton.PerformClick()
                      For i = 0 To период.ПользователиListBox.Items.Count - 1 : период.ПользователиListBox.SetSelected(i, True) : Next
                  End Sub)
+            ' Щелчок по 10-му (ноябрь 2026 начинается воскресеньем: третий столбец, вторая строка) задаёт начало;
+            ' повторный щелчок по ноябрю задаёт конец месяцем целиком, не трогая начала.
+            с.На(Sub()
+                     Dim мышь = Sub(имя As String, элемент As Control, x As Integer, y As Integer) GetType(Control).GetMethod(имя, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(элемент, {New MouseEventArgs(MouseButtons.Left, 1, x, y, 0)})
+                     мышь("OnMouseDown", период.КалендарьДней, 30 + 2 * 29 + 5, 22 + 5)
+                     мышь("OnMouseUp", период.МесяцListBox, 2, период.МесяцListBox.GetItemRectangle(10).Top + 2)
+                     мышь("OnMouseUp", период.МесяцListBox, 2, период.МесяцListBox.GetItemRectangle(10).Top + 2)
+                 End Sub)
+            Assert.Equal("10.11.2026 — 30.11.2026", с.На(Function() период.ПериодLabel.Text))
+            с.На(Sub() период.БыстроМесяцButton.PerformClick())
             Assert.Equal({"01.11.2026 — 30.11.2026", "операций: 7"}, с.На(Function() {период.ПериодLabel.Text, период.ИтогОперацийLabel.Text}))
             с.На(Sub() период.ПодтвердитьButton.PerformClick())
 
