@@ -390,7 +390,7 @@ Public Module Оформление
         ' Nothing, disposed windows and the splash screen are ignored, so this can be called for
         ' every open form.
         If окно Is Nothing OrElse окно.IsDisposed OrElse TypeOf окно Is Заставка Then Return
-        окно.BackColor = If(окно.IsMdiContainer, ЦветРабочейОбласти, ЦветФона)
+        окно.BackColor = ЦветФона
         окно.ForeColor = ЦветТекста
         ' новые элементы перекрашиваем на лету, по мере их появления в окне
         Наблюдать(окно)
@@ -543,6 +543,10 @@ Public Module Оформление
                 НазначитьФон(контрол, ЦветПанели)
                 НазначитьТекст(контрол, ЦветТекста)
                 ПерекраситьПункты(DirectCast(контрол, ToolStrip).Items)
+
+            Case TypeOf контрол Is MdiClient
+                НазначитьФон(контрол, ЦветРабочейОбласти)
+                НазначитьТекст(контрол, ЦветТекста)
 
             ' Any other control takes the window background. A Tag equal to the string
             ' "приглушённый" selects the muted text colour; any other Tag gives normal text.

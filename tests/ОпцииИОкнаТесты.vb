@@ -71,7 +71,7 @@ Public Class ОпцииИОкнаТесты
             Assert.Equal("ТёмнаяМягкая", ФайлНастроек.Прочитать("Тема"))
             Assert.Equal("True", ФайлНастроек.Прочитать("ТёмнаяТема"))
             Assert.Equal(Color.FromArgb(72, 72, 78), _с.На(Function() отчёт.BackColor))
-            Assert.Equal(Color.FromArgb(54, 54, 58), _с.На(Function() _с.Главное.BackColor))
+            Assert.Equal(Color.FromArgb(54, 54, 58), _с.На(Function() _с.Главное.Controls.OfType(Of MdiClient)().Single().BackColor))
         Finally
             _с.На(Sub()
                       Пункт(авто, If(прежнийРежим = 1, "Да", "Нет")).PerformClick()
