@@ -471,6 +471,7 @@ Public Class ДеревоВидов
 
     Private WithEvents _формаВыбора As ВыборСчета
     Private _узелВыбора As УзелДерева
+    Private _выборПолучен As Boolean
     Private _деревоРазвернуть As Boolean
 
     Private _лентаЛейбл As Label
@@ -860,6 +861,7 @@ Public Class ДеревоВидов
         End If
         Dim контекст = СобратьКонтекст(узел)
         _узелВыбора = узел
+        _выборПолучен = False
         _формаВыбора = New ВыборСчета With {
             .ЗапросДляОтчФормы = запрос,
             .MdiParent = Main,
@@ -957,6 +959,7 @@ Public Class ДеревоВидов
     ''' </summary>
     Private Sub ПередатьВыбор(значение As String) Handles _формаВыбора.СчетИзменился
         If _узелВыбора IsNot Nothing Then _значенияУзлов(_узелВыбора) = значение
+        _выборПолучен = True
         If _мастерАктивен Then
             _мастерИндекс += 1
             ОбновитьЛенту()
@@ -966,6 +969,10 @@ Public Class ДеревоВидов
     End Sub
 
     Private Sub ФормаВыбораЗакрыта(отправитель As Object, аргументы As FormClosedEventArgs) Handles _формаВыбора.FormClosed
+        If _мастерАктивен AndAlso Not _выборПолучен Then
+            ОтменитьМастер()
+            Return
+        End If
         ВернутьРазворотДерева()
     End Sub
 
