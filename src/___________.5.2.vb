@@ -186,6 +186,7 @@ Public Class Калькулятор
         ' КопироватьРезультат both skip "?", so a failed result is never passed on or copied.
         _результат.Text = "?"
         _копейки.Text = ""
+        _резТочный = ""
         ' The VAT base is dropped before evaluating. If evaluation fails, ПрименитьНДС sees no
         ' base and refuses, instead of applying VAT to the previous number.
         _основаНДС = Nothing
