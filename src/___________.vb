@@ -99,6 +99,8 @@ Public Class ОкноВопроса
 
         Text = заголовок
         _вопрос.Text = вопрос
+        _кнКалендарь = Nothing
+        _числовоеПоле = False
 
         Select Case тип
             Case "C"c
