@@ -183,7 +183,9 @@ Partial Friend Class ПлашкаОжидания
         If String.IsNullOrEmpty(текстЗапроса) Then Return "Запрос к Серверу"
         ' Only the first non-empty line is kept, trimmed. A 100-character line becomes its
         ' first 60 characters plus "…".
-        Dim строка = текстЗапроса.Split(New Char() {Chr(13), Chr(10)}, StringSplitOptions.RemoveEmptyEntries)(0).Trim()
+        Dim строки = текстЗапроса.Split(New Char() {Chr(13), Chr(10)}, StringSplitOptions.RemoveEmptyEntries)
+        If строки.Length = 0 Then Return "Запрос к Серверу"
+        Dim строка = строки(0).Trim()
         If строка.Length > 60 Then строка = строка.Substring(0, 60) & "…"
         Return "Запрос: " & строка
     End Function

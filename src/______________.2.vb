@@ -244,6 +244,7 @@ Friend Class ПлашкаОжидания
         ' A null or empty request shows the generic title.
         If String.IsNullOrEmpty(текстЗапроса) Then Return "Запрос к Серверу"
         Dim строки = текстЗапроса.Split(New Char() {ControlChars.Cr, ControlChars.Lf}, StringSplitOptions.RemoveEmptyEntries)
+        If строки.Length = 0 Then Return "Запрос к Серверу"
         '  к сведению пользователя — первая непустая строка запроса
         Dim первая As String = строки(0).Trim()
         ' Cuts the line at 60 characters and adds an ellipsis.
