@@ -199,6 +199,7 @@ Public Class ЖурОпераций
     Private _строкаЗапросаСостояние As КопируемаяСтрокаСостояния = Nothing
 
     Private ReadOnly _шириныКолонок As New Dictionary(Of String, Integer) 'ручные ширины пользователя (имя колонки → ширина)
+    Private ReadOnly _кодыСвёрнутых As New Dictionary(Of String, List(Of String)) 'коды всех строк свёрнутой группы по коду её строки
     Private _ширинаОтПрограммы As Boolean = False 'идёт расстановка ширин, ColumnWidthChanged сейчас — от программы
     Private Const КандидатовШирины As Integer = 8 'сколько самых длинных значений смотрим на колонку
     Private Const ЗапасШирины As Integer = 14 'запас к расчёту ширины по длине
@@ -480,6 +481,7 @@ Public Class ЖурОпераций
     ''' так что поиск и выборка видят уже свёрнутый вид.
     ''' </summary>
     Private Sub СвернутьГруппы()
+        _кодыСвёрнутых.Clear()
         Dim i = 0
         ' Rows.Count is re-read on every pass because each collapsed group removes rows.
         While i < _журналОперацийDataTable.Rows.Count
@@ -520,6 +522,7 @@ Public Class ЖурОпераций
                 ' "{…}" marks a collapsed row. Deletion, field editing and СнимокОперации all
                 ' check for this exact text.
                 dr("ТелоСырое") = "{…}"
+                _кодыСвёрнутых(Convert.ToString(dr("КодОпер"))) = Enumerable.Range(i, k - i + 1).Select(Function(j) Convert.ToString(_журналОперацийDataTable.Rows(j)("КодОпер")).Trim()).ToList()
                 ' Rows are removed from the closing row back up to the first inner row, so no
                 ' removal shifts a row still to be removed. Row i stays and becomes the collapsed
                 ' row.
@@ -1313,11 +1316,13 @@ Public Class ЖурОпераций
                         "Удаление составной операции", MessageBoxButtons.YesNo,
                         MessageBoxIcon.Question) = DialogResult.Yes Then
                     Dim ответУда = Запрос_Ответ("d {" & части(0).Trim() & " " & части(1).Trim() & "}", True, "", "", "", Nothing)
+                    Dim кодыГруппы As List(Of String) = Nothing
+                    _кодыСвёрнутых.TryGetValue(Convert.ToString(strRow.Cells("КодОпер").Value), кодыГруппы)
                     ' Fewer than two lines means no answer came, and the first line is handed on
-                    ' to wait for one. No inner codes are known here, so the TXA list is empty. No
-                    ' snapshot is taken either, so Ctrl+Z cannot return a group.
+                    ' to wait for one, with the codes of all the group's rows for the TXA list. No
+                    ' snapshot is taken, so Ctrl+Z cannot return a group.
                     If ответУда Is Nothing OrElse ответУда.Count < 2 Then
-                        ЖдатьРезультатаУдаления(If(ответУда IsNot Nothing AndAlso ответУда.Count > 0, ответУда(0), ""), части(0).Trim() & " … " & части(1).Trim(), New List(Of String))
+                        ЖдатьРезультатаУдаления(If(ответУда IsNot Nothing AndAlso ответУда.Count > 0, ответУда(0), ""), части(0).Trim() & " … " & части(1).Trim(), If(кодыГруппы, New List(Of String)))
                         Return
                     End If
                     Dim сервер = If(ответУда IsNot Nothing AndAlso ответУда.Count > 1, ответУда(1), "")
@@ -1325,6 +1330,9 @@ Public Class ЖурОпераций
                         MessageBox.Show("Сервер отказал в удалении:" & vbCrLf & ТекстОшибкиСервера(сервер), "Удаление составной операции",
                             MessageBoxButtons.OK, MessageBoxIcon.Error)
                         Return
+                    End If
+                    If кодыГруппы IsNot Nothing Then
+                        For Each кодЧлена In кодыГруппы : УдалитьКэшTXA(кодЧлена) : Next
                     End If
                     ОбновитьПослеСвоегоИзменения(, strRow.Index)
                 End If

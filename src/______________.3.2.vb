@@ -49,6 +49,10 @@ Public Class ЖурОпераций
     ''' Set when a change notice arrives from elsewhere; cleared after each completed load.
     ''' </summary>
     Private _данныеУстарели As Boolean = False
+    ''' <summary>
+    ''' Codes of all rows of each folded group, keyed by the summary row's КодОпер.
+    ''' </summary>
+    Private ReadOnly _кодыСвёрнутых As New Dictionary(Of String, List(Of String))
 
 #End Region
 
@@ -169,6 +173,7 @@ Public Class ЖурОпераций
     ''' </summary>
     Private Sub ЖурОпераций_FormClosed(sender As Object, e As FormClosedEventArgs) Handles Me.FormClosed
         RemoveHandler Upti.ИзменилсяUPTI1, AddressOf Upti1_Изменился
+        RemoveHandler ОтчПериод.Устарело, AddressOf ВозможноУстарело
         If _парамИсхЗапроса IsNot Nothing AndAlso _парамИсхЗапроса.Length >= 2 AndAlso _парамИсхЗапроса(1) <> "" Then
             Try
                 Dim путьОтвета As String = ГлобДанные.КатОбмена & _парамИсхЗапроса(1)
@@ -278,6 +283,7 @@ Public Class ЖурОпераций
     Private Sub СвернутьГруппы()
         ' Each "{" row is paired with the first "}" row after it, and the rows between them are
         ' its members. A "{" with no "}" after it stops folding for that row and every later row.
+        _кодыСвёрнутых.Clear()
         Dim i As Integer = 0
         Do While i < _журналОперацийDataTable.Rows.Count
             If Convert.ToString(_журналОперацийDataTable.Rows(i)("ТелоСырое")).Trim() <> "{" Then
@@ -315,12 +321,17 @@ Public Class ЖурОпераций
             ' The "{" row is reused as the summary. Its КодОпер becomes "open code…close code" and
             ' ТелоСырое becomes "{…}". УдалитьВыбраннуюОперацию relies on both markers to
             ' recognise a folded group.
+            Dim кодыГруппы As New List(Of String)
+            For j As Integer = i To iЗакрытие
+                кодыГруппы.Add(Convert.ToString(_журналОперацийDataTable.Rows(j)("КодОпер")).Trim())
+            Next
             Dim строка As DataRow = _журналОперацийDataTable.Rows(i)
             строка("Сумма") = сумма.ToString(CultureInfo.InvariantCulture)
             строка("ТекстОперации") = текст
             строка("КодОпер") = Convert.ToString(строка("КодОпер")).Trim() & "…" &
                                 Convert.ToString(_журналОперацийDataTable.Rows(iЗакрытие)("КодОпер")).Trim()
             строка("ТелоСырое") = "{…}"
+            _кодыСвёрнутых(Convert.ToString(строка("КодОпер"))) = кодыГруппы
 
             ' Rows are removed from the closing row back down to the first member, so the indexes
             ' still to be removed stay valid. The summary row at i is kept.
@@ -1092,6 +1103,12 @@ Public Class ЖурОпераций
                         MessageBox.Show("Сервер отказал в удалении:" & ChrW(13) & ChrW(10) & строка2,
                                         "Удаление составной операции", MessageBoxButtons.OK, MessageBoxIcon.Error)
                         Exit Sub
+                    End If
+                    Dim кодыЧленов As List(Of String) = Nothing
+                    If _кодыСвёрнутых.TryGetValue(Convert.ToString(строка.Cells("КодОпер").Value), кодыЧленов) Then
+                        For Each кодЧлена As String In кодыЧленов
+                            УдалитьКэшTXA(кодЧлена)
+                        Next
                     End If
                     ОбновитьПослеСвоегоИзменения(, строка.Index)
                     Exit Sub
