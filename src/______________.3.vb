@@ -26,7 +26,7 @@ Partial Public Class ОкноОбновления
         Controls.Add(Строка(If(адрес = "", "Адрес сервера обновлений не задан; проверяется только каталог «Обновление» базы.", $"Источник: {адрес}"), z, False)) : z += 34
 
         _состояние = New Label With {.Location = New Point(12, z), .Size = New Size(496, 54), .Font = New Font(Font, FontStyle.Bold)}
-        Controls.Add(_состояние) : z += 60
+        Controls.Add(_состояние) : z += 56
         Dim журнал = Строка($"Журнал: {ОбновлениеПрограммы.ПутьЖурнала}", z, False)
         журнал.Tag = "приглушённый"
         Controls.Add(журнал)
