@@ -142,7 +142,7 @@ Public Class ФормыНаКлиенте
                                  кодировка As Encoding) As String
         ' The name is padded to 10 characters so that it becomes the first space-separated token.
         ' ИзвлечьИмяФормы relies on this to recover it.
-        Dim префикс = имяБезРасш.PadRight(10)
+        Dim префикс = (имяБезРасш & " ").PadRight(10)
         Dim hint = ""
         Try
             Using поток = New StreamReader(полныйПуть, кодировка)
@@ -157,9 +157,10 @@ Public Class ФормыНаКлиенте
 
     Private Function ИзвлечьИмяФормы(строкаСписка As String) As String
         If строкаСписка Is Nothing OrElse строкаСписка.Length = 0 Then Return ""
-        ' Header lines end with ":" or "(нет)" and yield an empty name. Every caller treats an
+        ' Header lines yield an empty name. Every caller treats an
         ' empty name as nothing selected.
-        If строкаСписка.EndsWith(":") OrElse строкаСписка.EndsWith("(нет)") Then Return ""
+        If строкаСписка = "Отчётные формы:" OrElse строкаСписка = "Истории:" OrElse строкаСписка = "Истории: (нет)" OrElse
+           строкаСписка = "Общие определения:" OrElse строкаСписка = "Общие определения: (нет)" Then Return ""
         Dim части = строкаСписка.TrimStart().Split({" "c}, StringSplitOptions.RemoveEmptyEntries)
         If части.Length = 0 Then Return ""
         Return части(0)
