@@ -343,6 +343,9 @@ Module ОжиданиеОбмена
                     ' with a 1000 ms limit it appears just past 1000 ms.
                     If плашка Is Nothing AndAlso (ТЕКВремяОт >= ПорогПоказаМс OrElse ТЕКВремяОт > лимитОжидания) Then
                         плашка = СоздатьПлашку(главное, вФоне, текстЗапроса)
+                        ' If the panel cannot be created, the wait goes on as with no main
+                        ' window and ends at the limit.
+                        If плашка Is Nothing Then главное = Nothing
                     End If
 
                     If плашка IsNot Nothing Then
