@@ -1347,7 +1347,16 @@ Partial Public Class РедакторСкриптов
                                        End If
                                    End Sub
         ' However the list closes, focus returns to the editor.
-        AddHandler меню.Closed, Sub(s As Object, ev As ToolStripDropDownClosedEventArgs) _редактор.Focus()
+        AddHandler меню.Closed, Sub(s As Object, ev As ToolStripDropDownClosedEventArgs)
+                                    _редактор.Focus()
+                                    ' The drop-down, its hosted list and the list font are released after the
+                                    ' close event has finished.
+                                    BeginInvoke(Sub()
+                                                    Dim шрифтСписка As Font = список.Font
+                                                    меню.Dispose()
+                                                    шрифтСписка.Dispose()
+                                                End Sub)
+                                End Sub
         меню.Show(точка)
         список.Focus()
     End Sub
