@@ -29,6 +29,7 @@ Public Module АргументыФильтры
 
     Private Function ВтороеСлово(с As String) As String
         Dim j As Integer = 0, n As Integer = с.Length
+        Do While j < n AndAlso с(j) = " "c : j += 1 : Loop
         ' Пропускаем первое слово
         Do While j < n AndAlso с(j) <> " "c : j += 1 : Loop
         ' Пропускаем пробелы
