@@ -31,10 +31,10 @@ Public Module АргументыФильтры
 
     ''' <summary>Извлекает второе слово строки, обрезая до 8 символов.</summary>
     Private Function ВтороеСлово(с As String) As String
-        ' Expects the request to begin with its first word, because no leading spaces are skipped
-        ' before it.
+        ' Leading spaces before the first word are skipped, as in ПервоеСлово.
         Dim н As Integer = 0
         Dim кс As Integer = с.Length
+        While н < кс AndAlso с(н) = " "c : н += 1 : End While
         While н < кс AndAlso с(н) <> " "c : н += 1 : End While
         While н < кс AndAlso с(н) = " "c : н += 1 : End While
         Dim к As Integer = н
