@@ -124,6 +124,7 @@ Public Class ОкноПолейОперации : Inherits Form
     Private _коммент As String
     Private ReadOnly _исхКоммент As String
     Private ReadOnly _список As New ListView
+    Private _жирный As Font
     Private ReadOnly _кнопки As New FlowLayoutPanel
 
     Private WithEvents _формаВыбора As ВыборСчета
@@ -176,7 +177,8 @@ Public Class ОкноПолейОперации : Inherits Form
         стр.SubItems.Add(значение)
         стр.SubItems.Add(If(изм, было, ""))    ' "Было" — только у изменённых
         стр.Tag = метка
-        If изм Then стр.Font = New Font(_список.Font, FontStyle.Bold)    ' изменённые — жирным
+        If изм AndAlso _жирный Is Nothing Then _жирный = New Font(_список.Font, FontStyle.Bold)
+        If изм Then стр.Font = _жирный    ' изменённые — жирным
         _список.Items.Add(стр)
     End Sub
 
@@ -223,15 +225,16 @@ Public Class ОкноПолейОперации : Inherits Form
             ElseIf CStr(метка) = СтрокаДаты Then
                 СпроситьДату()
             ElseIf CStr(метка) = СтрокаМеста Then
-                Dim окно As New ОкноВопроса
-                окно.Настроить(Text & ": место в дне", "Место в дне", "C"c,
-                    НазванияПозиций.ToList(), Nothing, НазванияПозиций(Array.IndexOf(ПозицииPD, _позиция)), "", 0)
-                If окно.ShowDialog(Me) = DialogResult.OK Then
-                    ' The answer is mapped back by its displayed name. Anything not in the list
-                    ' leaves the position unchanged.
-                    Dim код As Int32 = Array.IndexOf(НазванияПозиций, окно.Значение.Trim())
-                    If код >= 0 Then _позиция = ПозицииPD(код)
-                End If
+                Using окно As New ОкноВопроса
+                    окно.Настроить(Text & ": место в дне", "Место в дне", "C"c,
+                        НазванияПозиций.ToList(), Nothing, НазванияПозиций(Array.IndexOf(ПозицииPD, _позиция)), "", 0)
+                    If окно.ShowDialog(Me) = DialogResult.OK Then
+                        ' The answer is mapped back by its displayed name. Anything not in the list
+                        ' leaves the position unchanged.
+                        Dim код As Int32 = Array.IndexOf(НазванияПозиций, окно.Значение.Trim())
+                        If код >= 0 Then _позиция = ПозицииPD(код)
+                    End If
+                End Using
             Else
                 ' The comment limit shrinks with the login length, and never goes below 1. With an
                 ' 8-character login it is 36 − 8 = 28.
@@ -293,26 +296,27 @@ Public Class ОкноПолейОперации : Inherits Form
     Private Function СпроситьЗначение(метка As String, тип As Char, варианты As List(Of String),
                                      значение As String, длина As Int32, поле As ПолеОперации) As String
         Do
-            Dim окно As New ОкноВопроса
-            окно.Настроить(Text & ": " & метка, метка, тип,
-                варианты, Nothing, значение, "", длина)
-            If окно.ShowDialog(Me) <> DialogResult.OK Then Return Nothing
-            ' For X fields the dialog may ask for the selection form instead of a typed value.
-            ' Nothing is returned and the form delivers the value later.
-            If тип = "X"c AndAlso окно.ВыполнитьФорму AndAlso поле IsNot Nothing Then
-                ОткрытьФормуВыбора(поле) : Return Nothing    ' X: выбор формой вместо ручного ввода
-            End If
-            Dim зн = ДеревоВидов.ЧистоеЗначение(окно.Значение)
-            ' C fields keep only the first word of the chosen variant. N fields accept a decimal
-            ' comma as a dot.
-            If тип = "C"c AndAlso зн <> "" Then зн = ДеревоВидов.ПервоеСлово(зн)
-            If тип = "N"c Then зн = зн.Replace(",", ".")
-            ' An empty value is returned unchecked, so a number field can be cleared.
-            If тип <> "N"c OrElse зн = "" Then Return зн
-            Dim ок As String = If(поле IsNot Nothing, ДеревоВидов.ПроверитьЧисло(зн, поле.Контекст, метка), ДеревоВидов.ПроверитьЧисло(зн, "", метка))
-            If ок = "" Then Return зн
-            MessageBox.Show(ок, "Проверьте значение", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
-            значение = зн
+            Using окно As New ОкноВопроса
+                окно.Настроить(Text & ": " & метка, метка, тип,
+                    варианты, Nothing, значение, "", длина)
+                If окно.ShowDialog(Me) <> DialogResult.OK Then Return Nothing
+                ' For X fields the dialog may ask for the selection form instead of a typed value.
+                ' Nothing is returned and the form delivers the value later.
+                If тип = "X"c AndAlso окно.ВыполнитьФорму AndAlso поле IsNot Nothing Then
+                    ОткрытьФормуВыбора(поле) : Return Nothing    ' X: выбор формой вместо ручного ввода
+                End If
+                Dim зн = ДеревоВидов.ЧистоеЗначение(окно.Значение)
+                ' C fields keep only the first word of the chosen variant. N fields accept a decimal
+                ' comma as a dot.
+                If тип = "C"c AndAlso зн <> "" Then зн = ДеревоВидов.ПервоеСлово(зн)
+                If тип = "N"c Then зн = зн.Replace(",", ".")
+                ' An empty value is returned unchecked, so a number field can be cleared.
+                If тип <> "N"c OrElse зн = "" Then Return зн
+                Dim ок As String = If(поле IsNot Nothing, ДеревоВидов.ПроверитьЧисло(зн, поле.Контекст, метка), ДеревоВидов.ПроверитьЧисло(зн, "", метка))
+                If ок = "" Then Return зн
+                MessageBox.Show(ок, "Проверьте значение", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                значение = зн
+            End Using
         Loop
     End Function
 
@@ -462,6 +466,11 @@ Public Class ОкноПолейОперации : Inherits Form
         If отклонено IsNot Nothing Then Return "!"c
         Return If(копия, "К"c, "И"c)
     End Function
+
+    Protected Overrides Sub Dispose(disposing As Boolean)
+        MyBase.Dispose(disposing)
+        If disposing AndAlso _жирный IsNot Nothing Then _жирный.Dispose() : _жирный = Nothing
+    End Sub
 
     Protected Overrides Sub OnLoad(e As EventArgs)
         Icon = ЗначкиОкон.ЗначокПолейОперации(БукваРежима(_копия, _отклонено, _вернуть IsNot Nothing))
