@@ -304,6 +304,13 @@ Public Class ЖурналИОперацииТесты
              End Sub)
         Нажать(дерево.ДеревоTreeView, Keys.Enter)
         Ответить("Сумма операции", "3000")
+        ' Форма выбора счёта, закрытая без выбора, отменяет ввод операции; затем мастер проходится заново.
+        Dim брошенная = с.Окно(Of ВыборСчета)(Function(в) в.ЗапросДляОтчФормы = "R @50")
+        с.На(Sub() брошенная.Close())
+        Сеанс.Ждать(Function() с.На(Function() дерево.ПутьTextBox.Text = ""))
+        с.На(Sub() дерево.ДеревоTreeView.SelectedNode = Узел(дерево, "Касса", "Выдача под отчёт", "[ввод суммы]"))
+        Нажать(дерево.ДеревоTreeView, Keys.Enter)
+        Ответить("Сумма операции", "3000")
         ВыбратьСчёт("R @50", "5001")
         ВыбратьСчёт("R @71", "7101")
         Ответить("Комментарий операции", "Аванс на бумагу")
@@ -362,6 +369,16 @@ Public Class ЖурналИОперацииТесты
                      период.БыстроМесяцButton.PerformClick()
                      For i = 0 To период.ПользователиListBox.Items.Count - 1 : период.ПользователиListBox.SetSelected(i, True) : Next
                  End Sub)
+            ' Щелчок по 10-му (ноябрь 2026 начинается воскресеньем: третий столбец, вторая строка) задаёт начало;
+            ' повторный щелчок по ноябрю задаёт конец месяцем целиком, не трогая начала.
+            с.На(Sub()
+                     Dim мышь = Sub(имя As String, элемент As Control, x As Integer, y As Integer) GetType(Control).GetMethod(имя, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(элемент, {New MouseEventArgs(MouseButtons.Left, 1, x, y, 0)})
+                     мышь("OnMouseDown", период.КалендарьДней, 30 + 2 * 29 + 5, 22 + 5)
+                     мышь("OnMouseUp", период.МесяцListBox, 2, период.МесяцListBox.GetItemRectangle(10).Top + 2)
+                     мышь("OnMouseUp", период.МесяцListBox, 2, период.МесяцListBox.GetItemRectangle(10).Top + 2)
+                 End Sub)
+            Assert.Equal("10.11.2026 — 30.11.2026", с.На(Function() период.ПериодLabel.Text))
+            с.На(Sub() период.БыстроМесяцButton.PerformClick())
             Assert.Equal({"01.11.2026 — 30.11.2026", "операций: 7"}, с.На(Function() {период.ПериодLabel.Text, период.ИтогОперацийLabel.Text}))
             с.На(Sub() период.ПодтвердитьButton.PerformClick())
 
