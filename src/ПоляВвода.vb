@@ -323,15 +323,15 @@ Public Module ПоляВвода
 
     Public Sub ПоказатьКалендарь(поле As Control)
         If поле Is Nothing Then Exit Sub
-        Dim tекст As String = (If(поле.Text, "")).Trim()
-        Dim tначальная As Date = Date.Today
-        Dim tдата As Date
-        If РазобратьДату(tекст, tдата) Then tначальная = tдата
+        Dim текст As String = (If(поле.Text, "")).Trim()
+        Dim начальная As Date = Date.Today
+        Dim дата As Date
+        If РазобратьДату(текст, дата) Then начальная = дата
         ' ShowDialog blocks until the pop-up closes, so Выбрана and Дата are final here.
-        Using tкалендарь As New ВыпадающийКалендарь(tначальная)
-            tкалендарь.Показать(поле)
-            If tкалендарь.Выбрана Then
-                поле.Text = ФорматДаты(tкалендарь.Дата, tекст)
+        Using календарь As New ВыпадающийКалендарь(начальная)
+            календарь.Показать(поле)
+            If календарь.Выбрана Then
+                поле.Text = ФорматДаты(календарь.Дата, текст)
                 Dim tb As TextBoxBase = TryCast(поле, TextBoxBase)
                 If tb IsNot Nothing Then tb.SelectAll()
             End If

@@ -150,7 +150,7 @@ Public Class ФормыНаКлиенте
     Private Function СтрокаФормы(имяБезРасш As String, полныйПуть As String, кодировка As System.Text.Encoding) As ПунктФормы
         ' Pads the name to 10 characters so the first-line text starts in one column, e.g. "ABC"
         ' followed by seven spaces. Longer names are not cut and push their text to the right.
-        Dim евФиксШирины As String = имяБезРасш.PadRight(10)
+        Dim имяФиксШирины As String = имяБезРасш.PadRight(10)
         Dim текст As String = ""
         Try
             Using читатель As New System.IO.StreamReader(полныйПуть, кодировка)
@@ -161,7 +161,7 @@ Public Class ФормыНаКлиенте
             ' Текст оставляем пустым, если прочитать не удалось.
         End Try
         ' An empty or unreadable file gives an item holding only the padded name.
-        Return New ПунктФормы(имяБезРасш, евФиксШирины & текст)
+        Return New ПунктФормы(имяБезРасш, имяФиксШирины & текст)
     End Function
 
     ''' <summary>
