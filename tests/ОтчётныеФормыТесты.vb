@@ -242,27 +242,34 @@ Public Class ОтчётныеФормыТесты
 
     <Fact>
     Public Sub ЗаписьВФайлПишетСтрокиОтчётаВВыбраннойКодировке()
-        Dim путь = Path.Combine(с.Корень, "отчёт.txt")
-        Dim ответ As New List(Of String) From {"R ТЕСТ;", " Счёт│Наименование", "50  │Касса", "■ подсказка"}
-        с.На(Sub() Call (New ОтчФорма With {.ЗапросДляОтчФормы = "R ТЕСТ", .ГотовыйОтвет = ответ, .MdiParent = с.Главное}).Show())
-        Dim форма = Отчёт("R ТЕСТ")
-        с.Главное.BeginInvoke(New MethodInvoker(Sub()
-                                                    форма.Activate()
-                                                    с.Главное.ЗаписьВФайлToolStripMenuItem.PerformClick()
-                                                End Sub))
-        ' Диалог сохранения: вид файла «Текст UTF-8», имя файла, «Save».
-        Dim диалог = с.Окно(Of Form)(Function(ф) ф.Text = "Save As")
-        с.На(Sub()
-                 Dim поля = диалог.Controls.OfType(Of ComboBox)().Where(Function(к) к.GetType() Is GetType(ComboBox)).ToList()
-                 Dim вид = поля.Single(Function(к) к.Items.Count > 0)
-                 вид.SelectedIndex = вид.Items.IndexOf("Текст UTF-8 (*.txt)")
-                 поля.Single(Function(к) к IsNot вид).Text = путь
-                 диалог.Controls.OfType(Of Button)().Single(Function(к) к.Text = "Save").PerformClick()
-             End Sub)
-        Сеанс.Ждать(Function() с.На(Function() Not диалог.Visible AndAlso File.Exists(путь)))
-        Dim байты = File.ReadAllBytes(путь)
-        Assert.Equal(New Byte() {&HEF, &HBB, &HBF}, байты.Take(3).ToArray())
-        Assert.Equal({" Счёт│Наименование", "50  │Касса"}, Encoding.UTF8.GetString(байты, 3, байты.Length - 3).Split({vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries))
+        ' Данные, изменённые предыдущим тестом (UPTI), не должны подменить окно отчёта автообновлением посреди записи.
+        Dim режим = ГлобДанные.РежимАвтообновления
+        ГлобДанные.РежимАвтообновления = 0
+        Try
+            Dim путь = Path.Combine(с.Корень, "отчёт.txt")
+            Dim ответ As New List(Of String) From {"R ТЕСТ;", " Счёт│Наименование", "50  │Касса", "■ подсказка"}
+            с.На(Sub() Call (New ОтчФорма With {.ЗапросДляОтчФормы = "R ТЕСТ", .ГотовыйОтвет = ответ, .MdiParent = с.Главное}).Show())
+            Dim форма = Отчёт("R ТЕСТ")
+            с.Главное.BeginInvoke(New MethodInvoker(Sub()
+                                                        форма.Activate()
+                                                        с.Главное.ЗаписьВФайлToolStripMenuItem.PerformClick()
+                                                    End Sub))
+            ' Диалог сохранения: вид файла «Текст UTF-8», имя файла, «Save».
+            Dim диалог = с.Окно(Of Form)(Function(ф) ф.Text = "Save As")
+            с.На(Sub()
+                     Dim поля = диалог.Controls.OfType(Of ComboBox)().Where(Function(к) к.GetType() Is GetType(ComboBox)).ToList()
+                     Dim вид = поля.Single(Function(к) к.Items.Count > 0)
+                     вид.SelectedIndex = вид.Items.IndexOf("Текст UTF-8 (*.txt)")
+                     поля.Single(Function(к) к IsNot вид).Text = путь
+                     диалог.Controls.OfType(Of Button)().Single(Function(к) к.Text = "Save").PerformClick()
+                 End Sub)
+            Сеанс.Ждать(Function() с.На(Function() Not диалог.Visible AndAlso File.Exists(путь)))
+            Dim байты = File.ReadAllBytes(путь)
+            Assert.Equal(New Byte() {&HEF, &HBB, &HBF}, байты.Take(3).ToArray())
+            Assert.Equal({" Счёт│Наименование", "50  │Касса"}, Encoding.UTF8.GetString(байты, 3, байты.Length - 3).Split({vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries))
+        Finally
+            ГлобДанные.РежимАвтообновления = режим
+        End Try
     End Sub
 
     <Fact>
