@@ -116,8 +116,9 @@ Friend Class ПлашкаОжидания
         End If
         ' Sits 16 px from the right and 32 px above the bottom. Math.Max keeps it from going off
         ' the left or top edge when the owner is smaller than the panel.
-        Location = New Point(Math.Max(Screen.FromRectangle(рабочаяОбласть).WorkingArea.Left, рабочаяОбласть.Right - Width - 16),
-                             Math.Max(Screen.FromRectangle(рабочаяОбласть).WorkingArea.Top, рабочаяОбласть.Bottom - Height - 32))
+        Dim экран As Rectangle = Screen.FromRectangle(рабочаяОбласть).WorkingArea
+        Location = New Point(Math.Max(экран.Left, рабочаяОбласть.Right - Width - 16),
+                             Math.Max(экран.Top, рабочаяОбласть.Bottom - Height - 32))
         MyBase.Show()
         '  Встаём в очередь сообщений приложения, чтобы ловить Esc/Enter при фокусе в другом окне;
         '  только если клавиши доступны и фильтр ещё не поставлен
