@@ -1317,12 +1317,12 @@ Public Class ЖурОпераций
                         MessageBoxIcon.Question) = DialogResult.Yes Then
                     Dim ответУда = Запрос_Ответ("d {" & части(0).Trim() & " " & части(1).Trim() & "}", True, "", "", "", Nothing)
                     Dim кодыГруппы As List(Of String) = Nothing
-                    _кодыСвёрнутых.TryGetValue(Convert.ToString(strRow.Cells("КодОпер").Value), кодыГруппы)
+                    If Not _кодыСвёрнутых.TryGetValue(Convert.ToString(strRow.Cells("КодОпер").Value), кодыГруппы) Then кодыГруппы = New List(Of String)
                     ' Fewer than two lines means no answer came, and the first line is handed on
                     ' to wait for one, with the codes of all the group's rows for the TXA list. No
                     ' snapshot is taken, so Ctrl+Z cannot return a group.
                     If ответУда Is Nothing OrElse ответУда.Count < 2 Then
-                        ЖдатьРезультатаУдаления(If(ответУда IsNot Nothing AndAlso ответУда.Count > 0, ответУда(0), ""), части(0).Trim() & " … " & части(1).Trim(), If(кодыГруппы, New List(Of String)))
+                        ЖдатьРезультатаУдаления(If(ответУда IsNot Nothing AndAlso ответУда.Count > 0, ответУда(0), ""), части(0).Trim() & " … " & части(1).Trim(), кодыГруппы)
                         Return
                     End If
                     Dim сервер = If(ответУда IsNot Nothing AndAlso ответУда.Count > 1, ответУда(1), "")
@@ -1331,9 +1331,7 @@ Public Class ЖурОпераций
                             MessageBoxButtons.OK, MessageBoxIcon.Error)
                         Return
                     End If
-                    If кодыГруппы IsNot Nothing Then
-                        For Each кодЧлена In кодыГруппы : УдалитьКэшTXA(кодЧлена) : Next
-                    End If
+                    For Each кодЧлена In кодыГруппы : УдалитьКэшTXA(кодЧлена) : Next
                     ОбновитьПослеСвоегоИзменения(, strRow.Index)
                 End If
             Else
