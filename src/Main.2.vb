@@ -165,8 +165,8 @@ Partial Public Class Main
     Private Sub ПостроитьМенюВремяОжидания()
         Dim названияПунктов() As String = {"30 с", "1 мин", "2 мин", "3 мин", "4 мин", "5 мин", "Неограниченно"}
         ' This array runs parallel to the names above and must keep the same length. The last
-        ' item's tag is 6 * 60 * 1000 = 360000 ms.
-        Dim вариантыВремениМС() As Integer = {30 * 1000, 60 * 1000, 120 * 1000, 180 * 1000, 240 * 1000, 300 * 1000, 6 * 60 * 1000}
+        ' item's tag is Integer.MaxValue, a limit the capped elapsed time of a wait never passes.
+        Dim вариантыВремениМС() As Integer = {30 * 1000, 60 * 1000, 120 * 1000, 180 * 1000, 240 * 1000, 300 * 1000, Integer.MaxValue}
         ReDim _пунктыВремяОжидания(названияПунктов.Length - 1)
         Dim _мнуВремяОжидания As New ToolStripMenuItem("Время ожидания ответа")
         For i = 0 To названияПунктов.Length - 1
