@@ -1,10 +1,10 @@
 Partial Public Class ОтчФорма
     ''' <summary>
-    ''' Runs only when no earlier handler marked the key handled.
+    ''' Runs only when no earlier handler marked the key handled, and only on a selected row.
     ''' </summary>
     Private Sub ОтчФормаListBoxEnter_KeyDown(sender As Object, e As KeyEventArgs) Handles ОтчФормаListBox.KeyDown
         If Not e.Handled Then
-            If e.KeyCode = Keys.Return Then
+            If e.KeyCode = Keys.Return AndAlso ОтчФормаListBox.SelectedIndex >= 0 Then
                 Dim выделеннаяСтрока As Object = ОтчФормаListBox.SelectedItem
 
                 ПрямоВыполнитьЗапросИзОтчетнойФормы(CStr(выделеннаяСтрока))
