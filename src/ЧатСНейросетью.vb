@@ -210,6 +210,8 @@ Public Class ЧатСНейросетью
                                         End Try
                                     End Sub
         AddHandler работник.RunWorkerCompleted, Sub(s, аргументы)
+                                                    ' A window closed during the request shows nothing.
+                                                    If IsDisposed Then Return
                                                     УстановитьОжидание(False)
                                                     Dim ошибка As Exception = TryCast(аргументы.Result, Exception)
                                                     If ошибка IsNot Nothing Then
